@@ -1,0 +1,1318 @@
+Imports System.Windows.Forms
+Imports System.IO
+Public Class PluginX
+
+    Public Structure MapInfo
+        Dim currentpanel As TabControl
+        Dim currentpath As String
+
+        Dim TagTypes() As String
+
+        Dim TagsStart As Object
+        Dim ExternalMap As Integer
+        Dim MapName As String
+        Dim Scanned As Boolean
+        Dim Version As Integer
+        Dim FileSize As Integer
+        Dim IndexOffset As Long
+        Dim CombinedSize As Long
+        Dim MetaCount
+        Dim MetaStart As Long
+        Dim MetaSize As Long
+        Dim ItemCount As Integer
+        Dim SizeofItemStrings As Integer
+        Dim ItemsOffset As Integer
+        Dim ItemsStringsOffset As Integer
+        Dim FileCount As Integer
+        Dim FileTableOffset As Integer
+        Dim FileTableSize As Integer
+        Dim FilesIndex As Integer
+        Dim Signature As Integer
+        Dim PrimaryMagic As Long
+        Dim SecondaryMagic As Long
+        Dim Open As Boolean
+        Dim TagTypeCount As Integer
+        Dim TagsOffset As Long
+        Dim SelectedTag As Integer
+        Dim ScenarioName As String
+        Dim MetaNameOffset() As Long
+        Dim MetaNameLength() As Long
+        Dim SRNameIndex As Integer
+    End Structure
+    ''' <summary>
+    ''' Parallel arrays indexed by tag number. This code uses Offset, Ident, Name and TagType.
+    ''' </summary>
+    Public Structure Metas
+        Dim Name() As String
+        Dim NameMaxLength() As Integer
+        Dim NameOffset() As Integer
+        Dim Offset() As Integer
+        Dim Size() As Integer
+        Dim Ident() As Integer
+        Dim TagType() As String
+
+        Dim CurrentItems()
+        Dim CurrentItemsOff()
+        Dim Meta() As Byte
+
+
+    End Structure
+    ''' <summary>
+    ''' itemname is indexed by the Int16 value stored in Script fields.
+    ''' </summary>
+    Public Structure iteminfo
+        Dim itemname()
+        Dim itemnameoffset()
+    End Structure
+
+
+
+    ''' <summary>
+    ''' All state here is Shared, so every instance of a sees the same arrays. Most arrays are
+    ''' indexed by plugin line number, which caps a plugin at 100001 lines and 10001 tabs.
+    ''' </summary>
+    Public Class PluginData
+
+
+        Public Class Reflexives
+            Public Shared ReflexiveCount(100000)
+            Public Shared RefLoc(100000)
+            Public Shared ReflexiveOffset(100000)
+            Public Shared MainReflexiveOffset(100000)
+            Public Shared ReflexPosition(100000)
+        End Class
+        Public Shared Type(100000)
+        Public Shared Layer(100000)
+        Public Shared TabXXX(10000) As TabPage
+        Public Shared Location(100000)
+        Public Shared ChunkSize(100000)
+        Public Shared OtherStuff(100000)
+        Public Shared OtherOtherStuff(100000)
+        Public Shared OtherCrap(100000)
+        Public Shared OtherOtherCrap(100000)
+        Public Shared OtherShit(100000)
+        Public Shared Split(100000)() As String
+        Public Shared Drawn As Boolean
+
+
+        Public Shared selected As Integer
+
+        Public Class Sections
+            Public Shared First(100000)
+            Public Shared Last(100000)
+            Public Shared Position(100000)
+        End Class
+        ''' <summary>
+        ''' One record per counted control, in the order drawn. Plugins walks these records in the
+        ''' same order to map each one back to a tab and a control index, so the two must stay in
+        ''' step.
+        ''' </summary>
+        Public Class Controls
+            Public Shared ControlNumber(100000)
+            Public Shared ReflexiveControlNumber(100000)
+            Public Shared ReflexiveControlLoc(100000)
+            Public Shared ReflexiveControlLoc2(100000)
+            Public Shared ReflexiveTab(100000)
+            Public Shared ReflexCount
+            Public Shared Type(100000)
+            Public Shared ReflexiveOffset(100000)
+            Public Shared Ident(100000)
+            Public Shared Count
+        End Class
+        ''' <summary>
+        ''' Running number of controls counted on each tab. During a pass it is also the index in
+        ''' that tab's Controls of the next control to be drawn or reused.
+        ''' </summary>
+        Public Class Tabs
+            Public Shared ControlCount(10000)
+        End Class
+
+    End Class
+    ''' <summary>
+    ''' Builds the editing form for the selected tag from a plugin file and writes edited values
+    ''' back into the map file.
+    ''' </summary>
+    Public Class a
+        Dim item As iteminfo
+        Dim plug As New PluginData
+        Dim my As Metas
+        Dim map As MapInfo
+
+
+        ''' <summary>
+        ''' Stores copies of the structures. Their arrays are still the caller's arrays, because
+        ''' arrays are reference types.
+        ''' </summary>
+        Sub setdata(ByRef oi As Metas, ByRef oi2 As iteminfo, ByRef oi3 As MapInfo)
+            map = oi3
+            my = oi
+            item = oi2
+        End Sub
+        ''' <summary>
+        ''' Parses the plugin text file, then draws or refreshes one control per field on tabbed
+        ''' pages of pluginpanel. Values are read from filename at offsets relative to the selected
+        ''' tag's meta. Any exception ends the pass silently.
+        ''' </summary>
+        Sub Plugin(ByVal filename As String, ByVal pathofplugin As String, ByRef pluginpanel As TabControl)
+            Try
+                ' The panel stays disabled until the pass reaches done. The DoEvents calls let the
+                ' form repaint without taking input.
+                pluginpanel.Enabled = False
+                ' Switching to another tag throws away every control and forces a full rebuild.
+                ' Reselecting the same tag redraws in place.
+                If PluginData.selected <> map.SelectedTag Then
+                    PluginData.selected = map.SelectedTag
+                    PluginData.Drawn = False
+                    pluginpanel.Controls.Clear()
+                    Application.DoEvents()
+
+                End If
+                ' OpenOrCreate leaves a missing plugin file as an empty file, and the length check
+                ' below then ends the pass with nothing drawn.
+                Dim fs As New System.IO.FileStream(pathofplugin, IO.FileMode.OpenOrCreate)
+                Dim filesussy As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                If fs.Length < 1 Then
+                    fs.Close()
+                    filesussy.Close()
+                    Exit Sub
+                End If
+
+                Dim I, z, ps, sep, j, k, f
+                Dim strlines As String
+                Dim Split() As String
+                Dim colontoken As String
+                Dim valu
+                Dim theicount, VVVC
+                Dim JS As Integer
+                Dim code, sdf, codestr, SD
+                Dim reflexive, Reflexive2
+                Dim vB, vB2
+                Dim reflexive2code() As Object
+                Dim tabcol, tabrow
+
+                I = 0
+                PluginData.Controls.Count = 0
+                PluginData.Controls.Type = New Object(100000) {}
+                ' Controls are built only on the first pass for a tag. Later passes with Drawn set
+                ' reuse the existing controls by position and only refresh their values.
+                If Not PluginData.Drawn Then
+                    ' Kept for test and Plugins, which redraw and save against this panel and file
+                    ' later.
+                    map.currentpanel = pluginpanel
+                    map.currentpath = filename
+                    PluginData.TabXXX(I) = New TabPage
+                    PluginData.TabXXX(I).Text = "Main"
+                    PluginData.TabXXX(I).BackColor = Color.White
+                    PluginData.TabXXX(I).AutoScroll = True
+                    pluginpanel.BackColor = Color.Gray
+                    PluginData.TabXXX(I).BorderStyle = BorderStyle.FixedSingle
+                    pluginpanel.TabPages.Add(PluginData.TabXXX(I))
+
+                End If
+
+                I += 1
+                Dim sr As New System.IO.StreamReader(fs)
+                Dim br As BinaryReader = New BinaryReader(filesussy)
+
+
+                ' Per-tab counts and control records restart on every pass, so a redraw recounts
+                ' from zero.
+                PluginData.Tabs.ControlCount = New Object(100000) {}
+
+                ps = 0
+                tabrow = 0
+                Do
+                    strlines = Trim(sr.ReadLine())
+
+                    ' Reading stops at the first blank line or at end of file, because Trim of
+                    ' Nothing is "". Any lines after a blank one are ignored.
+                    If strlines = "" Then
+                        Exit Do
+                    End If
+
+                    ReDim Split(1000)
+                    Split = strlines.Split("-"c)
+                    ' Keeps every "-" field of the line. Flag entries read their "bit|name" pairs
+                    ' from field 3 onward.
+                    PluginData.Split(ps) = Split
+
+                    ' Line format is "layer.Type-Location-ChunkSize", optionally followed by up to
+                    ' five more "-" fields. These land in OtherStuff through OtherShit. Example:
+                    ' "1.Float-16-60" gives Layer 1, Type "Float", Location "16" and ChunkSize
+                    ' "60".
+                    sep = strlines.IndexOf(".") + 1
+                    PluginData.Layer(ps) = Val(Mid(strlines, 1, sep - 1))
+                    colontoken = Mid(strlines, sep + 1, Len(strlines) - sep)
+
+                    sep = colontoken.IndexOf("-") + 1
+                    PluginData.Type(ps) = Mid(colontoken, 1, sep - 1)
+                    PluginData.Location(ps) = Mid(colontoken, sep + 1, Len(colontoken) - sep)
+
+                    sep = PluginData.Location(ps).IndexOf("-") + 1
+
+                    PluginData.ChunkSize(ps) = Mid(PluginData.Location(ps), sep + 1, Len(PluginData.Location(ps)) - sep)
+                    PluginData.Location(ps) = Mid(PluginData.Location(ps), 1, sep - 1)
+
+                    sep = PluginData.ChunkSize(ps).IndexOf("-") + 1
+
+                    If sep > 0 Then
+                        PluginData.OtherStuff(ps) = Mid(PluginData.ChunkSize(ps), sep + 1, Len(PluginData.ChunkSize(ps)) - sep)
+                        PluginData.ChunkSize(ps) = Mid(PluginData.ChunkSize(ps), 1, sep - 1)
+
+                        sep = PluginData.OtherStuff(ps).IndexOf("-") + 1
+
+                        If sep > 0 Then
+                            PluginData.OtherOtherStuff(ps) = Mid(PluginData.OtherStuff(ps), sep + 1, Len(PluginData.OtherStuff(ps)) - sep)
+                            PluginData.OtherStuff(ps) = Mid(PluginData.OtherStuff(ps), 1, sep - 1)
+
+                            sep = PluginData.OtherOtherStuff(ps).IndexOf("-") + 1
+
+                            If sep > 0 Then
+                                PluginData.OtherCrap(ps) = Mid(PluginData.OtherOtherStuff(ps), sep + 1, Len(PluginData.OtherOtherStuff(ps)) - sep)
+                                PluginData.OtherOtherStuff(ps) = Mid(PluginData.OtherOtherStuff(ps), 1, sep - 1)
+
+                                sep = PluginData.OtherCrap(ps).IndexOf("-") + 1
+
+                                If sep > 0 Then
+                                    PluginData.OtherOtherCrap(ps) = Mid(PluginData.OtherCrap(ps), sep + 1, Len(PluginData.OtherCrap(ps)) - sep)
+                                    PluginData.OtherCrap(ps) = Mid(PluginData.OtherCrap(ps), 1, sep - 1)
+
+                                    sep = PluginData.OtherOtherCrap(ps).IndexOf("-") + 1
+
+                                    If sep > 0 Then
+                                        PluginData.OtherShit(ps) = Mid(PluginData.OtherOtherCrap(ps), sep + 1, Len(PluginData.OtherOtherCrap(ps)) - sep)
+                                        PluginData.OtherOtherCrap(ps) = Mid(PluginData.OtherOtherCrap(ps), 1, sep - 1)
+
+                                    End If
+                                End If
+                            End If
+                        End If
+                    End If
+
+
+                    ps += 1
+                Loop
+
+                sr.Close()
+                fs.Close()
+
+                Reflexive2 = 0
+                j = 1
+                f = 0
+                k = 0
+                PluginData.Controls.Count = 0
+                PluginData.Controls.ReflexCount = 0
+
+                ' Fields read before any reflexive use Reflexive2 = 0. Slot 0 therefore starts out
+                ' holding the selected tag's own meta offset.
+                PluginData.Reflexives.ReflexiveOffset(0) = my.Offset(map.SelectedTag)
+                tabcol = 10
+
+plazzz:
+                ' For a block entry, walks from layer 1 down to this entry's layer. At each level
+                ' it takes the nearest preceding Reflexive line of that layer. It reads that
+                ' block's count and pointer from the offset found at the level above, starting
+                ' from the tag's meta offset.
+                If PluginData.Type(f) = "Reflexive" Then
+
+                    valu = my.Offset(map.SelectedTag)
+                    reflexive = 1
+                    z = 0
+                    Do
+                        If (f >= 0) And (z <= f) Then
+                            If (PluginData.Layer(f - z) = reflexive) And (PluginData.Type(f - z) = "Reflexive") Then
+                                j = PluginData.Layer(f - z)
+                                PluginData.Reflexives.RefLoc(j) = f - z
+                                If PluginData.Reflexives.ReflexPosition(f - z) = Nothing Then PluginData.Reflexives.ReflexPosition(f - z) = 0
+                                Reflexive2 = (f - z)
+                                ' A chunk size of 1 marks a single-element block. The count is
+                                ' forced to 1, and the Int32 at the location becomes the element
+                                ' size. The pointer is then read from the next four bytes.
+                                If PluginData.ChunkSize(f - z) = 1 Then
+
+                                    PluginData.Reflexives.ReflexiveCount(f - z) = 1
+                                    br.BaseStream.Seek(valu + PluginData.Location(f - z), SeekOrigin.Begin)
+                                    PluginData.ChunkSize(f - z) = br.ReadInt32
+
+                                Else
+
+                                    br.BaseStream.Seek(valu + PluginData.Location(f - z), SeekOrigin.Begin)
+                                    PluginData.Reflexives.ReflexiveCount(f - z) = br.ReadInt32
+                                    ' A count below zero or larger than the file length is treated
+                                    ' as an empty block.
+                                    If PluginData.Reflexives.ReflexiveCount(f - z) < 0 OrElse PluginData.Reflexives.ReflexiveCount(f - z) > br.BaseStream.Length Then
+                                        PluginData.Reflexives.ReflexiveCount(f - z) = 0
+                                    End If
+
+                                End If
+
+                                ' An empty block is shown as a "Nulled Out Reflexive" label.
+                                ' Drawing then jumps to the next block line at the same or a
+                                ' shallower layer, skipping the empty block's fields.
+                                If PluginData.Reflexives.ReflexiveCount(f - z) = 0 Then
+
+                                    vB = 1
+                                    Do
+                                        If (PluginData.Type(f - z + vB) = "Reflexive") And (PluginData.Layer(f - z + vB) <= PluginData.Layer(f - z)) Then
+                                            Dim l As New Label
+                                            l.Text = "Nulled Out Reflexive"
+                                            l.BorderStyle = BorderStyle.FixedSingle
+                                            l.BackColor = Color.Salmon
+
+                                            l.TextAlign = ContentAlignment.MiddleCenter
+                                            l.Size = New Size(120, 20)
+                                            l.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                                            If Not PluginData.Drawn Then
+                                                PluginData.TabXXX(I - 1).Controls.Add(l)
+                                            End If
+                                            tabcol += 122
+                                            PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
+                                            PluginData.Controls.Count += 1
+                                            PluginData.Tabs.ControlCount(I - 1) += 1
+
+                                            f = (f - z) + vB
+                                            vB2 = 1
+                                            ' Steps back from that next block line over entries of
+                                            ' its layer and over Spacer, Tab and "*" entries.
+                                            ' Drawing then resumes at the first of them.
+                                            Do While Not (PluginData.Type(f - vB2) = "Reflexive") And ((PluginData.Layer(f - vB2) = PluginData.Layer(f)) Or (PluginData.Type(f - vB2) = "Spacer") Or (PluginData.Type(f - vB2) = "Tab") Or (PluginData.Type(f - vB2) = "*"))
+                                                vB2 += 1
+                                                If f - vB2 < 0 Then Exit Do
+                                            Loop
+                                            f = f - vB2 + 1
+                                            GoTo plazzz
+                                        End If
+
+                                        ' If no later block line exists, the label is drawn and
+                                        ' the pass finishes.
+                                        If (f - z + vB) = ps Then
+                                            Dim l As New Label
+                                            l.Text = "Nulled Out Reflexive"
+                                            l.BorderStyle = BorderStyle.FixedSingle
+                                            l.BackColor = Color.Salmon
+
+                                            l.TextAlign = ContentAlignment.MiddleCenter
+                                            l.Size = New Size(120, 20)
+                                            l.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                                            If Not PluginData.Drawn Then
+                                                PluginData.TabXXX(I - 1).Controls.Add(l)
+                                            End If
+                                            tabcol += 122
+                                            PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
+                                            PluginData.Controls.Count += 1
+                                            PluginData.Tabs.ControlCount(I - 1) += 1
+                                            GoTo done
+                                        End If
+                                        vB += 1
+                                    Loop
+
+                                End If
+
+
+                                ' The reader now sits just after the count. The next UInt32 is a
+                                ' pointer that becomes a file offset once SecondaryMagic is
+                                ' subtracted. Example: pointer 5000 with SecondaryMagic 1000 gives
+                                ' offset 4000.
+                                PluginData.Reflexives.ReflexiveOffset(f - z) = Convert.ToInt64(br.ReadUInt32()) - map.SecondaryMagic
+
+                                ' Moves to the selected element. Example: chunk size 64 with
+                                ' element 3 selected adds 192.
+                                JS = PluginData.ChunkSize(f - z) * PluginData.Reflexives.ReflexPosition(f - z)
+                                PluginData.Reflexives.ReflexiveOffset(f - z) += JS
+
+                                ' The element-0 offset is stored only while element 0 is selected,
+                                ' so otherwise the value from an earlier pass is kept. The combo
+                                ' labels below are read relative to it.
+                                If PluginData.Reflexives.ReflexPosition(f - z) = 0 Then PluginData.Reflexives.MainReflexiveOffset(f - z) = PluginData.Reflexives.ReflexiveOffset(f - z)
+
+                                ' Reaching this entry's own layer ends the walk. Field lines start
+                                ' right after the block line.
+                                If reflexive = PluginData.Layer(f) Then
+                                    f += 1
+                                    Exit Do
+                                End If
+
+                                ' Deeper layers are located inside the element just chosen at this
+                                ' layer.
+                                valu = PluginData.Reflexives.ReflexiveOffset(f - z)
+
+
+                                z = -1
+                                reflexive += 1
+
+                            End If
+                            z += 1
+                        End If
+                    Loop
+
+                    Dim a3 As New ComboBox
+                    Dim r As Integer = 60
+
+                    ' The block line's OtherStuff sets the combo width, which defaults to 60.
+                    If Not (PluginData.OtherStuff(Reflexive2) = Nothing) And (Val(PluginData.OtherStuff(Reflexive2)) > 0) Then
+                        r = PluginData.OtherStuff(Reflexive2)
+                    Else
+                        r = 60
+                    End If
+
+                    ' The combo sits on the current row and advances the column by its width plus
+                    ' 2 pixels.
+                    a3.Size = New Size((Val(r)), 20)
+                    a3.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                    tabcol += (r) + 2
+                    theicount = (f)
+                    VVVC = 0
+                    ReDim reflexive2code(PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1)
+
+                    ' Each combo item is labelled from the first Script or String field of the
+                    ' block, skipping "*" and Label lines. If that field is another type, only
+                    ' slot 0 is set. The rest stay Nothing, which concatenates as empty, so those
+                    ' items show just the number.
+                    Do
+                        If (PluginData.Type(theicount) = "*") Or (PluginData.Type(theicount) = "Label") Then
+                            theicount += 1
+                        Else
+                            reflexive2code(VVVC) = ""
+                            If (PluginData.Type(theicount) = "Script") Or (PluginData.Type(theicount) = "String") Then
+                                If PluginData.Type(theicount) = "Script" Then
+                                    code = (PluginData.Reflexives.MainReflexiveOffset(Reflexive2)) + PluginData.Location(theicount) + ((PluginData.ChunkSize(Reflexive2) * VVVC))
+                                    br.BaseStream.Seek(code, SeekOrigin.Begin)
+                                    sdf = br.ReadInt16
+                                    If sdf < 0 Then
+                                        sdf *= -1
+                                    End If
+                                    If sdf < item.itemname.Length Then
+                                        reflexive2code(VVVC) = " - " + (item.itemname(sdf))
+                                    End If
+
+
+                                    ' Goes back to the first field line to read the same field
+                                    ' from the next element.
+                                    theicount = (f)
+                                    VVVC += 1
+                                    If Not VVVC = PluginData.Reflexives.ReflexiveCount(Reflexive2) Then
+                                        Continue Do
+                                    End If
+
+
+                                Else
+                                    br.BaseStream.Seek((PluginData.Reflexives.MainReflexiveOffset(Reflexive2)) + PluginData.Location(theicount) + ((PluginData.ChunkSize(Reflexive2) * VVVC)), SeekOrigin.Begin)
+                                    codestr = br.ReadChars(PluginData.OtherStuff(theicount))
+
+                                    reflexive2code(VVVC) = " - " + codestr
+
+                                    theicount = (f)
+                                    VVVC += 1
+                                    If Not VVVC = PluginData.Reflexives.ReflexiveCount(Reflexive2) Then
+                                        Continue Do
+                                    End If
+                                End If
+
+
+                            End If
+
+                            Exit Do
+                        End If
+                    Loop
+
+                    For SD = 0 To PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
+                        a3.Items.Add(Trim(Str(SD)) + reflexive2code(SD))
+                    Next
+                    ' A stored position beyond a shorter block falls back to element 0.
+                    If PluginData.Reflexives.ReflexPosition(Reflexive2) > (PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1) Then PluginData.Reflexives.ReflexPosition(Reflexive2) = 0
+                    a3.SelectedIndex = PluginData.Reflexives.ReflexPosition(Reflexive2)
+                    a3.BackColor = Color.Cornsilk
+                    AddHandler a3.SelectedIndexChanged, AddressOf test
+                    If Not PluginData.Drawn Then
+                        PluginData.TabXXX(I - 1).Controls.Add(a3)
+                    Else
+                        Dim G As ComboBox
+                        ' When redrawing, the control at this tab's running count must be the
+                        ' combo created on the first pass. The first pass and every redraw must
+                        ' add and count controls in exactly the same order, or this cast lands on
+                        ' the wrong control.
+                        G = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                        G.Items.Clear()
+
+                        For SD = 0 To PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
+                            G.Items.Add(Trim(Str(SD)) + reflexive2code(SD))
+                        Next
+                        ' The handler is detached while the selection is restored. Otherwise
+                        ' setting SelectedIndex would fire test, which calls Plugin again from
+                        ' inside this pass.
+                        RemoveHandler G.SelectedIndexChanged, AddressOf test
+                        G.SelectedIndex = PluginData.Reflexives.ReflexPosition(Reflexive2)
+                        AddHandler G.SelectedIndexChanged, AddressOf test
+
+                    End If
+                    ' Records where this block's combo sits, so test can read every block
+                    ' selection back before redrawing.
+                    PluginData.Controls.ReflexiveControlNumber(PluginData.Controls.ReflexCount) = PluginData.Tabs.ControlCount(I - 1)
+                    PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.ReflexCount) = Reflexive2
+                    PluginData.Controls.ReflexiveTab(PluginData.Controls.ReflexCount) = I - 1
+                    PluginData.Controls.ReflexCount += 1
+                    PluginData.Controls.Count += 1
+                    PluginData.Tabs.ControlCount(I - 1) += 1
+
+                    Application.DoEvents()
+
+                End If
+
+                Do
+
+                    If PluginData.Type(f) = "" Then
+                        Exit Do
+                    End If
+
+                    If PluginData.Type(f) = "Reflexive" Then
+                        GoTo plazzz
+                    End If
+                    If PluginData.Type(f) = "Tab" Then
+                        If Not PluginData.Drawn Then
+                            tabrow = 0
+                            tabcol = 10
+                            PluginData.TabXXX(I) = New TabPage
+                            PluginData.TabXXX(I).Text = PluginData.ChunkSize(f)
+                            PluginData.TabXXX(I).BackColor = Color.White
+                            PluginData.TabXXX(I).AutoScroll = True
+                            PluginData.TabXXX(I).BorderStyle = BorderStyle.FixedSingle
+                            pluginpanel.TabPages.Add(PluginData.TabXXX(I))
+                        End If
+                        I += 1
+                    End If
+                    If PluginData.Type(f) = "*" Then
+                        ' "*" moves down by ChunkSize rows of 22 pixels and starts again at the
+                        ' left margin.
+                        tabrow += PluginData.ChunkSize(f)
+                        tabcol = 10
+                        k = 0
+                    End If
+                    If PluginData.Type(f) = "Spacer" Then
+                        ' Spacer pushes the next control right by ChunkSize pixels.
+                        tabcol += PluginData.ChunkSize(f)
+                    End If
+                    If PluginData.Type(f) = "Label" Then
+
+                        Dim T As New Label
+                        T.Text = PluginData.Location(f)
+                        T.BorderStyle = BorderStyle.FixedSingle
+                        T.BackColor = Color.CornflowerBlue
+                        If (PluginData.OtherStuff(f) = Nothing) Or (PluginData.OtherStuff(f) = "") Then
+                            T.TextAlign = ContentAlignment.MiddleCenter
+                        Else
+                            If PluginData.OtherStuff(f) = "Left" Then
+                                T.TextAlign = ContentAlignment.MiddleLeft
+                            ElseIf PluginData.OtherStuff(f) = "Center" Then
+                                T.TextAlign = ContentAlignment.MiddleCenter
+                            ElseIf PluginData.OtherStuff(f) = "Right" Then
+                                T.TextAlign = ContentAlignment.MiddleRight
+                            Else
+                                T.TextAlign = ContentAlignment.MiddleCenter
+                            End If
+                        End If
+
+                        T.Size = New Size(PluginData.ChunkSize(f), 20)
+                        T.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(T)
+                        End If
+                        tabcol += PluginData.ChunkSize(f) + 2
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+
+                    End If
+                    If PluginData.Type(f) = "Float" Then
+
+                        ' Plain fields are read at the current block element's offset plus the
+                        ' field's Location.
+                        br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
+                        Dim fx1
+                        fx1 = br.ReadSingle
+                        Dim t As New TextBox
+                        t.Text = fx1
+                        t.BorderStyle = BorderStyle.FixedSingle
+                        t.Size = New Size(PluginData.ChunkSize(f), 20)
+                        t.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(t)
+                        Else
+                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = fx1
+                        End If
+                        If k < PluginData.Reflexives.ReflexiveCount(Reflexive2) Then k = PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
+                        tabcol += PluginData.ChunkSize(f) + 2
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "Float"
+                        PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+
+                    End If
+                    If PluginData.Type(f) = "Int16" Then
+
+                        br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
+                        Dim fk1
+                        fk1 = br.ReadInt16
+
+                        Dim t As New TextBox
+                        t.Text = fk1
+                        t.BorderStyle = BorderStyle.FixedSingle
+
+                        t.Size = New Size(PluginData.ChunkSize(f), 20)
+                        t.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(t)
+                        Else
+                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = fk1
+                        End If
+                        If k < PluginData.Reflexives.ReflexiveCount(Reflexive2) Then k = PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
+                        tabcol += PluginData.ChunkSize(f) + 2
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "Int16"
+                        PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+
+                    End If
+                    If PluginData.Type(f) = "Int32" Then
+
+                        br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
+                        Dim fk1
+                        fk1 = br.ReadInt32
+
+                        Dim t As New TextBox
+                        t.Text = fk1
+                        t.BorderStyle = BorderStyle.FixedSingle
+
+                        t.Size = New Size(PluginData.ChunkSize(f), 20)
+                        t.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(t)
+                        Else
+                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = fk1
+                        End If
+
+                        tabcol += PluginData.ChunkSize(f) + 2
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "Int32"
+                        PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+                    End If
+
+                    If PluginData.Type(f) = "Script" Then
+                        Dim valu2 = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
+                        Dim ghj
+                        ' The value is an index into the item name list. A negative value is used
+                        ' by its magnitude.
+                        ghj = br.ReadInt16
+                        If ghj < 0 Then
+                            ghj *= -1
+                        End If
+                        ' An "Invisible" Script field draws nothing and is not counted, so it is
+                        ' never written back.
+                        If Not PluginData.OtherStuff(f) = "Invisible" Then
+                            Dim s As New ComboBox
+                            s.Size = New Size(PluginData.ChunkSize(f), 20)
+                            s.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                            Dim bfg
+
+                            For bfg = 0 To map.ItemCount - 1
+                                s.Items.Add(item.itemname(bfg))
+                            Next
+                            If Not (ghj = -1) And (ghj < map.ItemCount) Then s.SelectedIndex = (ghj)
+
+                            If Not PluginData.Drawn Then
+                                PluginData.TabXXX(I - 1).Controls.Add(s)
+                            Else
+                                Dim m As ComboBox
+                                m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                                If ghj <> -1 Then m.SelectedIndex = ghj
+                            End If
+                            tabcol += (PluginData.ChunkSize(f) + 2)
+                            PluginData.Controls.Type(PluginData.Controls.Count) = "Script"
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = valu2
+                            PluginData.Controls.Count += 1
+                            PluginData.Tabs.ControlCount(I - 1) += 1
+                        End If
+                    End If
+
+
+                    If PluginData.Type(f) = "String" Then
+
+                        br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
+                        ' OtherStuff is the fixed character length of the field. It also caps what
+                        ' can be typed. "Invisible" in OtherOtherStuff hides the field, and it is
+                        ' then not counted or saved.
+                        Dim readmefweds As Object = br.ReadChars(PluginData.OtherStuff(f))
+                        If Not PluginData.OtherOtherStuff(f) = "Invisible" Then
+                            Dim s As New TextBox
+                            s.MaxLength = PluginData.OtherStuff(f)
+                            s.Text = readmefweds
+                            s.BorderStyle = BorderStyle.FixedSingle
+                            s.Size = New Size(PluginData.ChunkSize(f), 20)
+                            s.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                            If Not PluginData.Drawn Then
+                                PluginData.TabXXX(I - 1).Controls.Add(s)
+                            Else
+                                PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = readmefweds
+                            End If
+                            tabcol += (PluginData.ChunkSize(f)) + 2
+
+                            PluginData.Controls.Type(PluginData.Controls.Count) = "String"
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                            PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
+                            PluginData.Controls.Count += 1
+                            PluginData.Tabs.ControlCount(I - 1) += 1
+                        End If
+
+                    End If
+                    If PluginData.Type(f) = "Flag" Then
+
+                        valu = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        br.BaseStream.Seek(valu, SeekOrigin.Begin)
+                        Dim flagcode() As Byte = br.ReadBytes(4)
+
+                        ' BitArray numbers bit 0 as the lowest bit of the first byte, so bit n is
+                        ' bit n mod 8 of byte n \ 8.
+                        Dim BytesMore As New BitArray(flagcode)
+                        Dim bitnum
+                        ' Each of the 32 bits takes its own row, with a checkbox followed by a
+                        ' label. That makes 64 records, which Plugins relies on.
+                        For bitnum = 0 To 31
+                            Dim xyc As New CheckBox
+                            Dim rty
+                            If BytesMore.Item(bitnum) Then xyc.Checked = True
+                            xyc.Size = New Size(PluginData.ChunkSize(f), 20)
+                            xyc.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                            Dim Clawl As New Label
+                            Clawl.Size = New Size(200, 20)
+                            Clawl.Location = New Point(tabcol + 5 + PluginData.ChunkSize(f), (10 + (tabrow * 22)))
+                            Clawl.Text = Convert.ToString(bitnum) + ". "
+                            Clawl.TextAlign = ContentAlignment.MiddleLeft
+                            Clawl.BorderStyle = BorderStyle.FixedSingle
+                            Clawl.BackColor = Color.CornflowerBlue
+                            Dim po As String = ""
+                            Dim we As Integer
+
+                            ' Names are looked up only for bits up to the field count minus 3.
+                            ' With five fields, only bits 0 to 2 can get a name.
+                            If (bitnum + 3) <= (PluginData.Split(f).Length) Then
+                                For rty = 0 To ((PluginData.Split(f).Length) - 4)
+                                    po = PluginData.Split(f)(rty + 3)
+                                    Dim ar() As Object = po.Split("|"c)
+                                    we = Val(ar(0))
+                                    If we = bitnum Then
+                                        Clawl.Text += ar(1)
+                                        Exit For
+                                    End If
+                                Next
+                            End If
+                            If Not PluginData.Drawn Then
+                                PluginData.TabXXX(I - 1).Controls.Add(xyc)
+                                PluginData.TabXXX(I - 1).Controls.Add(Clawl)
+                            Else
+                                Dim ass As CheckBox
+                                ass = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                                ' On a redraw only the checkbox is refreshed, and the label text
+                                ' stays as first drawn.
+                                ass.Checked = xyc.Checked
+                            End If
+                            tabrow += 1
+                            PluginData.Controls.Type(PluginData.Controls.Count) = "Flag"
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = valu
+                            PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
+                            PluginData.Controls.Count += 1
+                            PluginData.Tabs.ControlCount(I - 1) += 1
+                            PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = valu
+                            PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
+                            PluginData.Controls.Count += 1
+                            PluginData.Tabs.ControlCount(I - 1) += 1
+                        Next
+
+
+                    End If
+                    If PluginData.Type(f) = "Ident" Then
+                        Dim valu2 = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
+                        Dim bodd
+                        bodd = br.ReadInt32
+                        Dim cde = FindByID((bodd))
+
+                        ' The type combo must come directly before the name combo.
+                        ' PluginIdentTagTypeChange finds the name combo at the next index, and
+                        ' Plugins finds the type combo one index back.
+                        Dim s As New ComboBox
+                        Dim z33
+                        For z33 = 0 To map.TagTypes.Length - 1
+                            s.Items.Add(map.TagTypes(z33))
+                        Next
+                        s.Sorted = True
+                        ' With no matching tag, index 0 of the sorted list is selected. The name
+                        ' list below is filled from that same first type.
+                        If Not cde = -1 Then
+                            ' FindString matches by case-insensitive prefix and returns -1 when
+                            ' nothing matches, which leaves no selection.
+                            s.SelectedIndex = s.FindString(my.TagType(cde), 0)
+                        Else
+                            s.SelectedIndex = 0
+                        End If
+                        AddHandler s.SelectedIndexChanged, AddressOf PluginIdentTagTypeChange
+                        s.Size = New Size(60, 20)
+                        s.Location = New Point(tabcol, (10 + (tabrow * 22)))
+
+
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(s)
+                        Else
+                            Dim m As ComboBox
+                            m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                            ' On a redraw, changing the type selection fires
+                            ' PluginIdentTagTypeChange, which refills the name combo. The name is
+                            ' therefore set only after the type.
+                            If Not cde = -1 Then
+                                m.SelectedIndex = m.FindString(my.TagType(cde), 0)
+                            Else
+                                m.SelectedIndex = 0
+                            End If
+                        End If
+                        tabcol += 62
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "TagType"
+                        PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+
+                        PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
+                        PluginData.Controls.ControlNumber(PluginData.Controls.Count) = PluginData.Tabs.ControlCount(I - 1)
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+
+                        Dim s2 As New ComboBox
+                        s2.Items.Clear()
+                        If Not cde = -1 Then
+                            Dim xi
+                            For xi = 0 To map.MetaCount - 1
+                                If Not my.TagType(cde) <> my.TagType(xi) Then s2.Items.Add(my.Name(xi))
+                            Next
+                        Else
+                            Dim xi
+                            For xi = 0 To map.MetaCount - 1
+                                If s.Items(0) = my.TagType(xi) Then s2.Items.Add(my.Name(xi))
+                            Next
+
+
+                        End If
+                        ' Turning sorting on and off sorts the names once, so "Nulled Out" added
+                        ' next stays last.
+                        s2.Sorted = True
+                        s2.Sorted = False
+                        s2.Items.Add("Nulled Out")
+                        If Not cde = -1 Then
+                            s2.SelectedIndex = s2.FindString(my.Name(cde), -1)
+                        Else
+                            s2.SelectedIndex = s2.FindString("Nulled Out", -1)
+                        End If
+                        s2.Size = New Size(PluginData.ChunkSize(f), 20)
+                        s2.Location = New Point(tabcol, (10 + (tabrow * 22)))
+
+
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(s2)
+                        Else
+                            Dim m As ComboBox
+                            m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                            If Not cde = -1 Then
+                                m.SelectedIndex = m.FindString(my.Name(cde), -1)
+                            Else
+                                m.SelectedIndex = m.FindString("Nulled Out", -1)
+                            End If
+                        End If
+                        tabcol += (PluginData.ChunkSize(f) + 2)
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "Ident"
+                        PluginData.Controls.Ident(PluginData.Controls.Count) = cde
+                        PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
+                        PluginData.Controls.ControlNumber(PluginData.Controls.Count) = PluginData.Tabs.ControlCount(I - 1)
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+
+                    End If
+
+                    If PluginData.Type(f) = "Index16" Then
+
+
+                        ' The Int16 selection sits in the current block element at
+                        ' OtherOtherStuff. The list itself comes from the tag's own meta at
+                        ' Location: a count, then a pointer. ChunkSize is the element size,
+                        ' OtherStuff the offset of the label field, OtherCrap the combo width,
+                        ' OtherOtherCrap "Ident" or "String", and OtherShit the string length.
+                        Dim valu2 = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.OtherOtherStuff(f)
+                        Dim firsti
+                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
+                        firsti = br.ReadInt16
+                        valu2 = my.Offset(map.SelectedTag) + PluginData.Location(f)
+                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
+                        Dim num2 As Object = br.ReadInt32
+                        ' Same range rule as a block count: values outside 0 to the file length
+                        ' give an empty list.
+                        If num2 < 0 OrElse num2 > br.BaseStream.Length Then
+                            num2 = 0
+                        End If
+                        Dim vui As Object = Convert.ToInt64(br.ReadUInt32()) - map.SecondaryMagic
+                        Dim codes() As Object
+                        ReDim codes(num2 - 1)
+                        Dim s As New ComboBox
+                        Dim I33
+                        For I33 = 0 To (num2 - 1)
+                            If PluginData.OtherOtherCrap(f) = "Ident" Then
+                                br.BaseStream.Seek(vui + (I33 * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
+                                Dim idcode
+                                idcode = br.ReadInt32
+                                If idcode = -1 Then
+                                    codes(I33) = "Nulled Out"
+                                Else
+                                    codes(I33) = my.Name(FindByID((idcode)))
+
+                                End If
+                                s.Items.Add(Trim(Str(I33)) + " - " + codes(I33))
+                            ElseIf PluginData.OtherOtherCrap(f) = "String" Then
+                                br.BaseStream.Seek(vui + (I33 * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
+                                Dim switchigns As String = New String(br.ReadChars(PluginData.OtherShit(f)))
+                                codes(I33) = switchigns
+                                s.Items.Add(Trim(Str(I33)) + " - " + codes(I33))
+                            End If
+                        Next
+
+
+
+                        ' "None" is always the last item, at index count, and stands for a stored
+                        ' -1.
+                        s.Items.Add("None")
+
+                        If firsti = -1 Then
+                            s.SelectedIndex = (num2)
+                        Else
+                            s.SelectedIndex = (firsti)
+                        End If
+                        s.Size = New Size((PluginData.OtherCrap(f)), 20)
+                        s.Location = New Point(tabcol, (10 + (tabrow * 22)))
+
+                        If Not PluginData.Drawn Then
+                            PluginData.TabXXX(I - 1).Controls.Add(s)
+                        Else
+                            Dim m As ComboBox
+                            m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                            If firsti = -1 Then
+                                m.SelectedIndex = (num2)
+                            Else
+                                m.SelectedIndex = (firsti)
+
+                            End If
+
+                        End If
+                        tabcol += (PluginData.OtherCrap(f) + 2)
+                        PluginData.Controls.Type(PluginData.Controls.Count) = "Index16"
+                        PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.OtherOtherStuff(f)
+
+                        PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
+                        PluginData.Controls.ControlNumber(PluginData.Controls.Count) = PluginData.Tabs.ControlCount(I - 1)
+                        PluginData.Controls.Count += 1
+                        PluginData.Tabs.ControlCount(I - 1) += 1
+
+                    End If
+                    f += 1
+                    If (Not PluginData.Layer(f) = j) And (PluginData.Type(f) = "Reflexive") Then
+                        GoTo plazzz
+                    End If
+
+                    Application.DoEvents()
+                Loop While f <= ps - 1
+
+done:
+                br.Close()
+                filesussy.Close()
+                pluginpanel.Enabled = True
+                PluginData.Drawn = True
+            Catch ex As Exception
+
+            End Try
+
+        End Sub
+
+
+        Private Sub pluginpanel_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+
+        End Sub
+
+        Private Sub test(ByVal sender As Object, ByVal e As System.EventArgs)
+            Dim c As ComboBox
+            c = sender
+            Dim nm
+
+            For nm = 0 To PluginData.Controls.ReflexCount - 1
+                Dim dfg As ComboBox
+                ' Reads every block combo, not only the sender, so all nested selections are kept
+                ' when the form is rebuilt.
+                dfg = PluginData.TabXXX(PluginData.Controls.ReflexiveTab(nm)).Controls(PluginData.Controls.ReflexiveControlNumber(nm))
+                PluginData.Reflexives.ReflexPosition(PluginData.Controls.ReflexiveControlLoc(nm)) = dfg.SelectedIndex
+            Next
+            ' The redraw always uses the plugin named after the selected tag's type in the plugins
+            ' folder. Because the tag is unchanged, Drawn stays set and the controls are reused.
+            Dim Q = Application.StartupPath & "\plugins\" + my.TagType(map.SelectedTag) + ".txt"
+            Plugin(map.currentpath, Q, map.currentpanel)
+            ' Focus goes back to the changed combo after the panel was disabled and re-enabled
+            ' during the redraw.
+            c.Focus()
+        End Sub
+        ''' <summary>
+        ''' Writes every counted control back to the file in record order, tracking tab i and in-tab
+        ''' index t alongside. Text is read with Val, so unparsable text becomes 0.
+        ''' </summary>
+        Sub Plugins(ByVal filename As String)
+            Dim i, t
+
+            i = 0
+            t = 0
+            Dim I55
+
+            For I55 = 0 To PluginData.Controls.Count - 1
+                ' A tab with no counted controls is skipped at the start.
+                If PluginData.Tabs.ControlCount(i) = 0 Then
+
+                    i += 1
+                End If
+                If PluginData.Controls.Type(I55) = "Int16" Then
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    Dim writ As Short
+                    ' Val returns a Double. Converting it to Short or Integer throws
+                    ' OverflowException when the text is outside the field's range.
+                    writ = Val(PluginData.TabXXX(i).Controls(t).Text)
+                    write.Write(writ)
+                    write.Close()
+                    io.Close()
+                End If
+                If PluginData.Controls.Type(I55) = "Index16" Then
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    Dim coco As ComboBox
+                    coco = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(I55))
+                    Dim writ As Short
+                    writ = Val(coco.SelectedIndex)
+
+                    ' Selecting the trailing "None" item writes -1.
+                    If writ = coco.Items.Count - 1 Then writ = -1
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    write.Write(writ)
+                    write.Close()
+                    io.Close()
+                End If
+                If PluginData.Controls.Type(I55) = "Int32" Then
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    Dim writ As Integer
+                    writ = Val(PluginData.TabXXX(i).Controls(t).Text)
+                    write.Write(writ)
+                    write.Close()
+                    io.Close()
+                End If
+                If PluginData.Controls.Type(I55) = "Float" Then
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    Dim writ As Single
+                    writ = Val(PluginData.TabXXX(i).Controls(t).Text)
+                    write.Write(writ)
+                    write.Close()
+                    io.Close()
+                End If
+                ' Text that matches an item name exactly takes precedence over the selected index.
+                If PluginData.Controls.Type(I55) = "Script" Then
+                    Dim RIW As Short
+                    Dim ik As Byte
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    Dim cob As ComboBox
+                    cob = PluginData.TabXXX(i).Controls(t)
+                    Dim ceg As String = PluginData.TabXXX(i).Controls(t).Text
+                    RIW = cob.SelectedIndex
+                    Dim wedrgg
+                    For wedrgg = 0 To map.ItemCount - 1
+
+                        If (ceg = item.itemname(wedrgg)) Then RIW = wedrgg
+                    Next
+
+                    ' A Script field is four bytes: the Int16 index, a zero byte, and the byte
+                    ' length of the item name. Example: index 7 named "abc" gives 7, 0, 3.
+                    write.Write(RIW)
+                    ik = 0
+                    Dim ijj As Byte = (Val(Len(item.itemname(RIW))))
+                    write.Write(ik)
+                    write.Write(ijj)
+                    write.Close()
+                    io.Close()
+                End If
+                If PluginData.Controls.Type(I55) = "String" Then
+
+
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    ' StreamWriter over a stream writes UTF-8 without a byte order mark.
+                    Dim write As StreamWriter = New StreamWriter(io)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    Dim writ As String
+                    writ = PluginData.TabXXX(i).Controls(t).Text
+                    write.Write(writ)
+                    write.Close()
+                    io.Close()
+                    io = New System.IO.FileStream(filename, FileMode.Open)
+                    Dim write2 As BinaryWriter = New BinaryWriter(io)
+                    write2.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55) + Len(writ), SeekOrigin.Begin)
+
+                    Dim ik As Byte = 0
+                    ' Pads the rest of the fixed-length field with zero bytes, counting one byte
+                    ' per character. Example: a 32-character field holding "abc" gets 29 zeros.
+                    Dim ijk = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(I55)) - Len(writ)
+                    Dim ijn
+                    For ijn = 0 To ijk - 1
+
+                        write2.Write(ik)
+                    Next
+                    write2.Close()
+                    io.Close()
+                End If
+                If PluginData.Controls.Type(I55) = "Flag" Then
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    Dim vyy = PluginData.Controls.ReflexiveOffset(I55)
+                    ' The original four bytes are read first, and only the 32 bits shown are
+                    ' overwritten.
+                    Dim read As BinaryReader = New BinaryReader(io)
+                    Dim uytu() As Byte
+                    read.BaseStream.Seek(vyy, SeekOrigin.Begin)
+                    uytu = read.ReadBytes(4)
+                    Dim BytesMore As New BitArray(uytu)
+                    Dim pdg(3) As Byte
+                    Dim vbn As Integer = 0
+                    Do
+                        Dim xyc As CheckBox
+                        ' Checkboxes and labels alternate, so bit n's checkbox is two times n
+                        ' positions after the first one. I55 is used as that first position.
+                        xyc = PluginData.TabXXX(i).Controls(I55 + (vbn * 2))
+                        Dim cng As Boolean = False
+                        If xyc.Checked Then cng = True
+                        BytesMore.Item(vbn) = cng
+
+
+                        vbn += 1
+                    Loop Until vbn > 31
+                    BytesMore.CopyTo(pdg, 0)
+
+
+                    write.BaseStream.Seek(vyy, SeekOrigin.Begin)
+                    write.Write(pdg)
+                    write.Close()
+                    io.Close()
+                    ' Skips this flag's remaining 63 records, 32 checkboxes plus 32 labels minus
+                    ' the one just handled.
+                    I55 += 63
+                End If
+                If PluginData.Controls.Type(I55) = "Ident" Then
+                    Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim write As BinaryWriter = New BinaryWriter(io)
+                    Dim pp As ComboBox
+                    pp = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(I55) - 1)
+                    Dim pm As ComboBox
+                    pm = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(I55))
+
+                    Dim gm As Integer = -1
+                    ' "Nulled Out" writes -1. So does any type and name pair with no matching tag,
+                    ' and the first match wins.
+                    If Not pm.Items(pm.SelectedIndex) = "Nulled Out" Then
+                        Dim iro
+                        For iro = 0 To map.MetaCount - 1
+                            If (my.TagType(iro) = pp.Items(pp.SelectedIndex)) And (my.Name(iro) = pm.Items(pm.SelectedIndex)) Then
+                                gm = my.Ident(iro)
+                                Exit For
+                            End If
+                        Next
+                    End If
+
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    write.Write(gm)
+                    write.Close()
+                    io.Close()
+                End If
+
+                t += 1
+
+                ' Once a tab's controls are used up, counting moves to the next tab. The save
+                ' stops, and the panel is re-enabled, after the last tab.
+                If t >= map.currentpanel.TabPages(i).Controls.Count Then
+                    i += 1
+                    t = 0
+                End If
+                If i = map.currentpanel.TabPages.Count Then
+                    map.currentpanel.Enabled = True
+                    Exit For
+                End If
+            Next
+
+
+        End Sub
+
+
+        ''' <summary>
+        ''' Linear search for the first tag whose Ident equals xid, returning its index or -1 when
+        ''' none matches.
+        ''' </summary>
+        Function FindByID(ByVal xid As Integer)
+            Dim q
+            FindByID = -1
+            For q = 0 To map.MetaCount - 1
+                If my.Ident(q) = xid Then
+                    FindByID = q
+                    Exit For
+                End If
+            Next
+
+
+        End Function
+        Private Sub PluginIdentTagTypeChange(ByVal sender As Object, ByVal e As System.EventArgs)
+            Dim bb As ComboBox
+            bb = sender
+            ' The sender must be on the currently selected tab, and the name combo must be the
+            ' very next control there.
+            Dim xv = map.currentpanel.TabPages(map.currentpanel.SelectedIndex).Controls.IndexOf(bb)
+            Dim Q As ComboBox
+            Q = map.currentpanel.TabPages(map.currentpanel.SelectedIndex).Controls(xv + 1)
+            Q.Items.Clear()
+            Dim Qx
+            For Qx = 0 To map.MetaCount - 1
+                If my.TagType(Qx) = bb.Items(bb.SelectedIndex) Then
+                    Q.Items.Add(my.Name(Qx))
+                End If
+            Next
+
+            Q.Sorted = True
+            Q.Sorted = False
+
+            Q.Items.Add("Nulled Out")
+
+
+            ' Selects the first name, or "Nulled Out" when the chosen type has no tags.
+            Q.SelectedIndex = 0
+
+        End Sub
+
+
+        ''' <summary>
+        ''' A new PluginData instance leaves the Shared arrays, Drawn and selected untouched.
+        ''' </summary>
+        Sub clearplugin()
+            plug = New PluginData
+        End Sub
+
+    End Class
+
+
+End Class
