@@ -218,6 +218,7 @@ Public Class PluginX
                 ' Per-tab counts and control records restart on every pass, so a redraw recounts
                 ' from zero.
                 PluginData.Tabs.ControlCount = New Object(100000) {}
+                PluginData.Tabs.ControlCount(I - 1) = 0
 
                 ps = 0
                 tabrow = 0
@@ -578,6 +579,7 @@ plazzz:
                             PluginData.TabXXX(I).BorderStyle = BorderStyle.FixedSingle
                             pluginpanel.TabPages.Add(PluginData.TabXXX(I))
                         End If
+                        PluginData.Tabs.ControlCount(I) = 0
                         I += 1
                     End If
                     If PluginData.Type(f) = "*" Then
@@ -1196,8 +1198,8 @@ done:
                     Do
                         Dim xyc As CheckBox
                         ' Checkboxes and labels alternate, so bit n's checkbox is two times n
-                        ' positions after the first one. I55 is used as that first position.
-                        xyc = PluginData.TabXXX(i).Controls(I55 + (vbn * 2))
+                        ' positions after the first one, which sits at t.
+                        xyc = PluginData.TabXXX(i).Controls(t + (vbn * 2))
                         Dim cng As Boolean = False
                         If xyc.Checked Then cng = True
                         BytesMore.Item(vbn) = cng
@@ -1212,9 +1214,10 @@ done:
                     write.Write(pdg)
                     write.Close()
                     io.Close()
-                    ' Skips this flag's remaining 63 records, 32 checkboxes plus 32 labels minus
-                    ' the one just handled.
+                    ' Skips this flag's remaining 63 records and controls, 32 checkboxes plus 32
+                    ' labels minus the one just handled.
                     I55 += 63
+                    t += 63
                 End If
                 If PluginData.Controls.Type(I55) = "Ident" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)

@@ -1,0 +1,38 @@
+Public Class DataGridTxtColumnTests
+    Private Class Column
+        Inherits DataGridTxtColumn
+        Public Function Height(text As String) As Integer
+            Return GetPreferredHeight(DataGridTableStyle.DataGrid.CreateGraphics(), text)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub EditsTextInAMultiLineBox()
+        Dim t As New DataTable("notes")
+        t.Columns.Add("note")
+        t.Rows.Add("old")
+        Dim col As New Column With {.MappingName = "note"}
+        Dim ts As New DataGridTableStyle With {.MappingName = "notes"}
+        ts.GridColumnStyles.Add(col)
+        Dim g As New UserDateGrid With {.Dock = DockStyle.Fill}
+        g.TableStyles.Add(ts)
+        g.DataSource = t
+        Dim f As New Form
+        f.Controls.Add(g)
+        f.Show()
+        Dim typeIn = Sub(text As String, abort As Boolean)
+                         g.BeginEdit(col, 0)
+                         Dim box = g.Controls.OfType(Of DataGridTxt).Single()
+                         Assert.True(box.Visible)
+                         box.Text = text
+                         g.EndEdit(col, 0, abort)
+                         Assert.False(box.Visible)
+                     End Sub
+        typeIn("one" & vbCrLf & "two", False)
+        Assert.Equal("one" & vbCrLf & "two", t.Rows(0)(0))
+        typeIn("lost", True)
+        Assert.Equal("one" & vbCrLf & "two", t.Rows(0)(0))
+        Assert.True(col.Height("a" & vbCrLf & "b") > col.Height("a"))
+        f.Close()
+    End Sub
+End Class
