@@ -60,6 +60,12 @@ Public Class DataGridTxtColumn
            New SolidBrush(DataGridTableStyle.ForeColor), bounds, format)
     End Sub
 
+    ' Mono's DataGrid paints cells through this overload, and its base does not hand on.
+    Protected Overrides Sub Paint(ByVal g As Graphics, ByVal bounds As Rectangle, ByVal source As CurrencyManager, ByVal rowNum As Integer, _
+       ByVal backBrush As Brush, ByVal foreBrush As Brush, ByVal alignToRight As Boolean)
+        Paint(g, bounds, source, rowNum, alignToRight)
+    End Sub
+
 End Class
 ''' <summary>
 ''' Multiline lets the box be sized taller than one text line and wrap its text.

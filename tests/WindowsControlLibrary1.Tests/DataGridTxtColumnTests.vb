@@ -20,6 +20,11 @@ Public Class DataGridTxtColumnTests
         Dim f As New Form
         f.Controls.Add(g)
         f.Show()
+        Dim shot As New Bitmap(g.Width, g.Height)
+        g.DrawToBitmap(shot, New Rectangle(Point.Empty, g.Size))
+        Dim cell = g.GetCellBounds(0, 0)
+        Dim dark = Enumerable.Range(cell.Left, cell.Width).Count(Function(x) shot.GetPixel(x, cell.Top + cell.Height \ 2).GetBrightness() < 0.5)
+        Assert.InRange(dark, 1, cell.Width - 1)
         Dim typeIn = Sub(text As String, abort As Boolean)
                          g.BeginEdit(col, 0)
                          Dim box = g.Controls.OfType(Of DataGridTxt).Single()
