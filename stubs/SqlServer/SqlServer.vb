@@ -211,26 +211,22 @@ Module SqlServer
         ' T-SQL lets INSERT leave out INTO; SQLite does not.
         sql = RegularExpressions.Regex.Replace(sql, "\binsert\s+(?!into\b)", "insert into ", RegularExpressions.RegexOptions.IgnoreCase)
         SyncLock db
-            Try
-                Using cmd As New SqliteCommand(sql, db)
-                    For Each p In parameters
-                        cmd.Parameters.AddWithValue(p.Key, p.Value)
-                    Next
-                    Using reader As SqliteDataReader = cmd.ExecuteReader()
-                        Dim results As Boolean = False
-                        Do
-                            If reader.FieldCount > 0 Then
-                                Dim rows As Integer = Result(reader, w)
-                                Done(w, doneToken, &H10, &HC1, rows)
-                                results = True
-                            End If
-                        Loop While reader.NextResult()
-                        If Not results Then Done(w, doneToken, &H10, 0, reader.RecordsAffected)
-                    End Using
+            Using cmd As New SqliteCommand(sql, db)
+                For Each p In parameters
+                    cmd.Parameters.AddWithValue(p.Key, p.Value)
+                Next
+                Using reader As SqliteDataReader = cmd.ExecuteReader()
+                    Dim results As Boolean = False
+                    Do
+                        If reader.FieldCount > 0 Then
+                            Dim rows As Integer = Result(reader, w)
+                            Done(w, doneToken, &H10, &HC1, rows)
+                            results = True
+                        End If
+                    Loop While reader.NextResult()
+                    If Not results Then Done(w, doneToken, &H10, 0, reader.RecordsAffected)
                 End Using
-            Catch ex As Exception
-                Fail(w, ex.Message, doneToken)
-            End Try
+            End Using
         End SyncLock
     End Sub
 

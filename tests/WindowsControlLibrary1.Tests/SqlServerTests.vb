@@ -48,11 +48,12 @@ Public Class SqlServerTests
         Assert.Null(pc.Image)
         Assert.Equal(0, Query("select * from pics").Rows.Count)
         For Each width In {3, 5}
-            Choose(f, "添加图片", Bmp(width))
+            Dim file = Bmp(width)
+            Choose(f, "添加图片", file)
             Assert.Equal(width, pc.Image.Width)
             Dim rows = Query("select * from pics where id=@key", "k1").Rows
             Assert.Equal(1, rows.Count)
-            Assert.Equal(File.ReadAllBytes(Bmp(width)), rows(0)("photo"))
+            Assert.Equal(IO.File.ReadAllBytes(file), rows(0)("photo"))
         Next
         Find(Of Button)(f, Function(x) x.Text = "删除图片").PerformClick()
         Assert.Null(pc.Image)
