@@ -3,7 +3,7 @@ Imports System.Drawing
 Public Class DataGridTxtColumn
     Inherits DataGridColumnStyle
 
-    Dim txt As New DataGridTxt
+    Dim txt As New DataGridTxt With {.Visible = False}
 
 
     Protected Overrides Sub Abort(ByVal rowNum As Integer)
@@ -11,7 +11,7 @@ Public Class DataGridTxtColumn
     End Sub
 
     Protected Overrides Function Commit(ByVal dataSource As CurrencyManager, ByVal rowNum As Integer) As Boolean
-        SetColumnValueAtRow(dataSource, rowNum, txt.Text)
+        If txt.Visible Then SetColumnValueAtRow(dataSource, rowNum, txt.Text)
         txt.Hide()
         Return True
     End Function

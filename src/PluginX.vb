@@ -549,7 +549,7 @@ plazzz:
                     ' Records where this block's combo sits, so test can read every block
                     ' selection back before redrawing.
                     PluginData.Controls.ReflexiveControlNumber(PluginData.Controls.ReflexCount) = PluginData.Tabs.ControlCount(I - 1)
-                    PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.ReflexCount) = Reflexive2
+                    PluginData.Controls.ReflexiveControlLoc2(PluginData.Controls.ReflexCount) = Reflexive2
                     PluginData.Controls.ReflexiveTab(PluginData.Controls.ReflexCount) = I - 1
                     PluginData.Controls.ReflexCount += 1
                     PluginData.Controls.Count += 1
@@ -1053,7 +1053,7 @@ done:
                 ' Reads every block combo, not only the sender, so all nested selections are kept
                 ' when the form is rebuilt.
                 dfg = PluginData.TabXXX(PluginData.Controls.ReflexiveTab(nm)).Controls(PluginData.Controls.ReflexiveControlNumber(nm))
-                PluginData.Reflexives.ReflexPosition(PluginData.Controls.ReflexiveControlLoc(nm)) = dfg.SelectedIndex
+                PluginData.Reflexives.ReflexPosition(PluginData.Controls.ReflexiveControlLoc2(nm)) = dfg.SelectedIndex
             Next
             ' The redraw always uses the plugin named after the selected tag's type in the plugins
             ' folder. Because the tag is unchanged, Drawn stays set and the controls are reused.

@@ -117,6 +117,20 @@ Public Class PluginXTests
             r.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub PadsAStringAheadOfABlockToItsOwnLength()
+        File.WriteAllText(Path.Combine(dir, "short.txt"), "1.String-0-100-8" & vbLf & "1.Reflexive-48-20-100" & vbLf & "2.Int32-0-60" & vbLf)
+        Dim before = File.ReadAllBytes(mapfile)
+        PluginX.PluginData.Drawn = False
+        Dim other As New TabControl
+        p.Plugin(mapfile, Path.Combine(dir, "short.txt"), other)
+        other.TabPages(0).Controls(0).Text = "ab"
+        p.Plugins(mapfile)
+        Dim after = File.ReadAllBytes(mapfile)
+        Assert.Equal({97, 98, 0, 0, 0, 0, 0, 0}, after.Skip(100).Take(8).Select(Function(b) CInt(b)))
+        Assert.Equal(before.Skip(108), after.Skip(108))
+    End Sub
 End Class
 
 Module ReaderAt
