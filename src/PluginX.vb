@@ -151,9 +151,11 @@ Public Class PluginX
         ''' <summary>
         ''' Parses the plugin text file, then draws or refreshes one control per field on tabbed
         ''' pages of pluginpanel. Values are read from filename at offsets relative to the selected
-        ''' tag's meta. Any exception ends the pass silently.
+        ''' tag's meta. Any exception ends the pass with its message shown and the panel left
+        ''' disabled.
         ''' </summary>
         Sub Plugin(ByVal filename As String, ByVal pathofplugin As String, ByRef pluginpanel As TabControl)
+            Dim fs As FileStream = Nothing, filesussy As FileStream = Nothing
             Try
                 ' The panel stays disabled until the pass reaches done. The DoEvents calls let the
                 ' form repaint without taking input.
@@ -169,8 +171,8 @@ Public Class PluginX
                 End If
                 ' OpenOrCreate leaves a missing plugin file as an empty file, and the length check
                 ' below then ends the pass with nothing drawn.
-                Dim fs As New System.IO.FileStream(pathofplugin, IO.FileMode.OpenOrCreate)
-                Dim filesussy As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                fs = New System.IO.FileStream(pathofplugin, IO.FileMode.OpenOrCreate)
+                filesussy = New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                 If fs.Length < 1 Then
                     fs.Close()
                     filesussy.Close()
@@ -219,6 +221,14 @@ Public Class PluginX
                 ' from zero.
                 PluginData.Tabs.ControlCount = New Object(100000) {}
                 PluginData.Tabs.ControlCount(I - 1) = 0
+                ' Lines and optional fields of a longer plugin parsed earlier are dropped, so the
+                ' pass ends after this plugin's last line.
+                PluginData.Type = New Object(100000) {}
+                PluginData.OtherStuff = New Object(100000) {}
+                PluginData.OtherOtherStuff = New Object(100000) {}
+                PluginData.OtherCrap = New Object(100000) {}
+                PluginData.OtherOtherCrap = New Object(100000) {}
+                PluginData.OtherShit = New Object(100000) {}
 
                 ps = 0
                 tabrow = 0
@@ -795,9 +805,8 @@ plazzz:
                             Dim po As String = ""
                             Dim we As Integer
 
-                            ' Names are looked up only for bits up to the field count minus 3.
-                            ' With five fields, only bits 0 to 2 can get a name.
-                            If (bitnum + 3) <= (PluginData.Split(f).Length) Then
+                            ' Names are looked up in the "bit|name" fields, from field 3 on.
+                            If PluginData.Split(f).Length > 3 Then
                                 For rty = 0 To ((PluginData.Split(f).Length) - 4)
                                     po = PluginData.Split(f)(rty + 3)
                                     Dim ar() As Object = po.Split("|"c)
@@ -967,7 +976,7 @@ plazzz:
                                 br.BaseStream.Seek(vui + (I33 * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
                                 Dim idcode
                                 idcode = br.ReadInt32
-                                If idcode = -1 Then
+                                If idcode = -1 OrElse FindByID(idcode) = -1 Then
                                     codes(I33) = "Nulled Out"
                                 Else
                                     codes(I33) = my.Name(FindByID((idcode)))
@@ -1033,7 +1042,9 @@ done:
                 pluginpanel.Enabled = True
                 PluginData.Drawn = True
             Catch ex As Exception
-
+                If fs IsNot Nothing Then fs.Close()
+                If filesussy IsNot Nothing Then filesussy.Close()
+                MsgBox(ex.Message)
             End Try
 
         End Sub
@@ -1086,9 +1097,14 @@ done:
                     write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
                     Dim writ As Short
                     ' Val returns a Double. Converting it to Short or Integer throws
-                    ' OverflowException when the text is outside the field's range.
-                    writ = Val(PluginData.TabXXX(i).Controls(t).Text)
-                    write.Write(writ)
+                    ' OverflowException when the text is outside the field's range: the field
+                    ' then keeps its bytes, the message is shown, and the save goes on.
+                    Try
+                        writ = Val(PluginData.TabXXX(i).Controls(t).Text)
+                        write.Write(writ)
+                    Catch ex As OverflowException
+                        MsgBox(ex.Message)
+                    End Try
                     write.Close()
                     io.Close()
                 End If
@@ -1112,8 +1128,12 @@ done:
                     Dim write As BinaryWriter = New BinaryWriter(io)
                     write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
                     Dim writ As Integer
-                    writ = Val(PluginData.TabXXX(i).Controls(t).Text)
-                    write.Write(writ)
+                    Try
+                        writ = Val(PluginData.TabXXX(i).Controls(t).Text)
+                        write.Write(writ)
+                    Catch ex As OverflowException
+                        MsgBox(ex.Message)
+                    End Try
                     write.Close()
                     io.Close()
                 End If
@@ -1145,12 +1165,15 @@ done:
                     Next
 
                     ' A Script field is four bytes: the Int16 index, a zero byte, and the byte
-                    ' length of the item name. Example: index 7 named "abc" gives 7, 0, 3.
-                    write.Write(RIW)
-                    ik = 0
-                    Dim ijj As Byte = (Val(Len(item.itemname(RIW))))
-                    write.Write(ik)
-                    write.Write(ijj)
+                    ' length of the item name. Example: index 7 named "abc" gives 7, 0, 3. With no
+                    ' item chosen the field keeps its bytes.
+                    If RIW <> -1 Then
+                        write.Write(RIW)
+                        ik = 0
+                        Dim ijj As Byte = (Val(Len(item.itemname(RIW))))
+                        write.Write(ik)
+                        write.Write(ijj)
+                    End If
                     write.Close()
                     io.Close()
                 End If
@@ -1158,8 +1181,8 @@ done:
 
 
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-                    ' StreamWriter over a stream writes UTF-8 without a byte order mark.
-                    Dim write As StreamWriter = New StreamWriter(io)
+                    ' ASCII writes one byte per character, and a character outside it as "?".
+                    Dim write As StreamWriter = New StreamWriter(io, System.Text.Encoding.ASCII)
                     write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
                     Dim writ As String
                     writ = PluginData.TabXXX(i).Controls(t).Text
@@ -1283,11 +1306,10 @@ done:
         Private Sub PluginIdentTagTypeChange(ByVal sender As Object, ByVal e As System.EventArgs)
             Dim bb As ComboBox
             bb = sender
-            ' The sender must be on the currently selected tab, and the name combo must be the
-            ' very next control there.
-            Dim xv = map.currentpanel.TabPages(map.currentpanel.SelectedIndex).Controls.IndexOf(bb)
+            ' The name combo must be the very next control on the sender's tab.
+            Dim xv = bb.Parent.Controls.IndexOf(bb)
             Dim Q As ComboBox
-            Q = map.currentpanel.TabPages(map.currentpanel.SelectedIndex).Controls(xv + 1)
+            Q = bb.Parent.Controls(xv + 1)
             Q.Items.Clear()
             Dim Qx
             For Qx = 0 To map.MetaCount - 1

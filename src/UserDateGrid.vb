@@ -26,6 +26,7 @@ Public Class UserDateGrid
 
             End Select
         End If
+        Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
 End Class

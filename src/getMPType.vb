@@ -35,8 +35,9 @@ Public Class getMPType
     Private Sub iniadpt()
         cnKS = New SqlConnection(strcn)
         da = New SqlDataAdapter(strsub, cnKS)
-        ' ds outlives each call, so every call to iniform adds the query's rows to the "types"
-        ' table again. Turning constraints back on checks the filled rows.
+        ' ds outlives each call, so its rows from an earlier call to iniform are cleared before
+        ' the query's rows are filled again. Turning constraints back on checks the filled rows.
+        ds.Clear()
         ds.EnforceConstraints = False
         da.Fill(ds, "types")
         ds.EnforceConstraints = True
@@ -50,7 +51,7 @@ Public Class getMPType
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
-            If cnKS.State <> ConnectionState.Closed Then cnKS.Close()
+            If cnKS IsNot Nothing AndAlso cnKS.State <> ConnectionState.Closed Then cnKS.Close()
         End Try
 
     End Sub
@@ -65,7 +66,7 @@ Public Class getMPType
         Try
             With dv
                 .Table = ds.Tables("types")
-                .RowFilter = "typeid='" + n + "'"
+                .RowFilter = "typeid='" + n.Replace("'", "''") + "'"
             End With
             i = dv.Count
             ' With no matches this is ReDim nodename(-1), an empty array whose upper bound is
@@ -78,6 +79,7 @@ Public Class getMPType
             Return nodename
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return New String() {}
         End Try
     End Function
     Private Sub getMainStrings()

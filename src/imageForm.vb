@@ -168,6 +168,7 @@ Public Class imageForm
             Try
                 If objOPD.ShowDialog() = DialogResult.OK Then
                     If objOPD.FileName <> "" Then
+                        If Not PictureBox1.Image Is Nothing Then PictureBox1.Image.Dispose()
                         PictureBox1.Image = Image.FromFile(objOPD.FileName.ToString)
                     Else
                         Exit Sub

@@ -41,6 +41,14 @@ Public Class PluginXTests
         Return panel.TabPages(tab).Controls(index)
     End Function
 
+    ' Draws another plugin over the same map on a new panel, as for a newly selected tag.
+    Private Function Draw(text As String, Optional into As TabControl = Nothing) As TabControl
+        File.WriteAllText(Path.Combine(dir, "other.txt"), text)
+        If into Is Nothing Then PluginX.PluginData.Drawn = False : into = New TabControl
+        p.Plugin(mapfile, Path.Combine(dir, "other.txt"), into)
+        Return into
+    End Function
+
     <Fact>
     Public Sub DrawsEveryKindOfLine()
         Assert.True(panel.Enabled)
@@ -65,6 +73,18 @@ Public Class PluginXTests
     End Sub
 
     <Fact>
+    Public Sub DrawsOtherPluginsAndShowsAFailedPass()
+        Dim shorter = Draw(String.Join(vbLf, Plug.Split(CChar(vbLf)).Take(14)))
+        Assert.Equal({"Nulled Out Reflexive"}, shorter.TabPages(1).Controls.Cast(Of Control).Select(Function(c) c.Text))
+        Dim idents As TabControl = Nothing
+        Assert.Equal(0, MessageBoxes.Count(Sub() idents = Draw("1.Index16-56-8-0-28-100-Ident")))
+        Assert.Equal({"0 - Nulled Out", "1 - Nulled Out", "None"}, CType(idents.TabPages(0).Controls(0), ComboBox).Items.Cast(Of String))
+        Dim failed As TabControl = Nothing
+        Assert.Equal(1, MessageBoxes.Count(Sub() failed = Draw("1.Int32-0-60" & vbLf & "1.Int32-9999-60")))
+        Assert.False(failed.Enabled)
+    End Sub
+
+    <Fact>
     Public Sub ChoosingABlockElementRedrawsItsValues()
         Dim plugins = Path.Combine(Application.StartupPath, "plugins")
         Directory.CreateDirectory(plugins)
@@ -86,6 +106,14 @@ Public Class PluginXTests
         Assert.Equal("head", Ctl(0, 6).Text)
         types.SelectedIndex = types.FindStringExact("weap")
         Assert.Equal({"gun", "rifle", "Nulled Out"}, CType(Ctl(0, 6), ComboBox).Items.Cast(Of String))
+        ' A redraw that reads another type into an Ident on a tab that is not selected.
+        Dim other = Draw("1.Int32-0-60" & vbLf & "1.Tab-0-Other" & vbLf & "1.Ident-24-100")
+        Using w As New BinaryWriter(File.OpenWrite(mapfile))
+            w.Seek(124, SeekOrigin.Begin) : w.Write(&H1003)
+        End Using
+        Assert.Equal(0, MessageBoxes.Count(Sub() Draw("1.Int32-0-60" & vbLf & "1.Tab-0-Other" & vbLf & "1.Ident-24-100", other)))
+        Assert.Equal({"mode", "head"}, {other.TabPages(1).Controls(0).Text, other.TabPages(1).Controls(1).Text})
+        Assert.Equal({"head", "Nulled Out"}, CType(other.TabPages(1).Controls(1), ComboBox).Items.Cast(Of String))
     End Sub
 
     <Fact>
@@ -119,6 +147,19 @@ Public Class PluginXTests
     End Sub
 
     <Fact>
+    Public Sub SaveKeepsFieldsItCannotWriteAndGoesOn()
+        Dim before = File.ReadAllBytes(mapfile)
+        Ctl(0, 0).Text = "5000000000" : Ctl(0, 1).Text = "40000"
+        CType(Ctl(0, 4), ComboBox).SelectedIndex = -1 : Ctl(0, 4).Text = "no such item"
+        Ctl(1, 5).Text = "44"
+        Assert.Equal(2, MessageBoxes.Count(Sub() p.Plugins(mapfile)))
+        Dim after = File.ReadAllBytes(mapfile)
+        Assert.Equal(before.Skip(100).Take(6), after.Skip(100).Take(6))
+        Assert.Equal(before.Skip(120).Take(4), after.Skip(120).Take(4))
+        Assert.Equal(44, BitConverter.ToInt32(after, 500))
+    End Sub
+
+    <Fact>
     Public Sub PadsAStringAheadOfABlockToItsOwnLength()
         File.WriteAllText(Path.Combine(dir, "short.txt"), "1.String-0-100-8" & vbLf & "1.Reflexive-48-20-100" & vbLf & "2.Int32-0-60" & vbLf)
         Dim before = File.ReadAllBytes(mapfile)
@@ -130,8 +171,30 @@ Public Class PluginXTests
         Dim after = File.ReadAllBytes(mapfile)
         Assert.Equal({97, 98, 0, 0, 0, 0, 0, 0}, after.Skip(100).Take(8).Select(Function(b) CInt(b)))
         Assert.Equal(before.Skip(108), after.Skip(108))
+        other.TabPages(0).Controls(0).Text = "éabcdefg"
+        p.Plugins(mapfile)
+        after = File.ReadAllBytes(mapfile)
+        Assert.Equal("?abcdefg", Text.Encoding.ASCII.GetString(after, 100, 8))
+        Assert.Equal(before.Skip(108), after.Skip(108))
     End Sub
 End Class
+
+Module MessageBoxes
+    ' Closes each message box that act shows, and returns how many there were.
+    Function Count(act As Action) As Integer
+        Dim seen As New List(Of Form)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal AndAlso Not seen.Contains(x)).ToList()
+                                       seen.Add(f) : f.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        act()
+        timer.Dispose()
+        Return seen.Count
+    End Function
+End Module
 
 Module ReaderAt
     <Runtime.CompilerServices.Extension>

@@ -75,5 +75,9 @@ Public Class SqlServerTests
         Assert.Equal({"010101 Lions"}, names(tv.Nodes(0).Nodes(0).Nodes))
         Assert.Empty(tv.Nodes(0).Nodes(0).Nodes(0).Nodes)
         Assert.Empty(tv.Nodes(1).Nodes)
+        Dim tv2 As New TreeView
+        g.iniform(tv2)
+        Assert.Equal({"0101 Cats", "0102 Dogs"}, names(tv2.Nodes(0).Nodes))
+        Assert.Equal({"010101 Lions"}, names(tv2.Nodes(0).Nodes(0).Nodes))
     End Sub
 End Class

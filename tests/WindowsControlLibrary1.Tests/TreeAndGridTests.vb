@@ -17,7 +17,8 @@ Public Class TreeAndGridTests
         Dim t As New DataTable
         t.Columns.Add("a") : t.Columns.Add("b") : t.Columns.Add("c")
         t.Rows.Add("1", "2", "3")
-        Dim f As New Form
+        Dim saved = 0
+        Dim f As New Form With {.Menu = New MainMenu({New MenuItem("Save", Sub() saved += 1, Shortcut.CtrlS)})}
         Dim g As New UserDateGrid With {.Dock = DockStyle.Fill, .DataSource = t}
         f.Controls.Add(g)
         Dim ticks = 0
@@ -25,10 +26,12 @@ Public Class TreeAndGridTests
         AddHandler timer.Tick, Sub()
                                    ticks += 1
                                    If ticks = 2 Then f.Activate() : g.Focus() : SendKeys.Send("{ENTER}")
-                                   If ticks = 5 Or ticks > 20 Then timer.Stop() : f.Close()
+                                   If ticks = 4 Then SendKeys.Send("^s")
+                                   If ticks = 6 Or ticks > 20 Then timer.Stop() : f.Close()
                                End Sub
         AddHandler f.Shown, Sub() timer.Start()
         Application.Run(f)
         Assert.Equal(New DataGridCell(0, 1), g.CurrentCell)
+        Assert.Equal(1, saved)
     End Sub
 End Class
