@@ -1252,11 +1252,11 @@ done:
 
                     Dim gm As Integer = -1
                     ' "Nulled Out" writes -1. So does any type and name pair with no matching tag,
-                    ' and the first match wins.
-                    If Not pm.Items(pm.SelectedIndex) = "Nulled Out" Then
+                    ' typed or with nothing chosen, and the first match wins.
+                    If Not pm.Text = "Nulled Out" Then
                         Dim iro
                         For iro = 0 To map.MetaCount - 1
-                            If (my.TagType(iro) = pp.Items(pp.SelectedIndex)) And (my.Name(iro) = pm.Items(pm.SelectedIndex)) Then
+                            If (my.TagType(iro) = pp.Text) And (my.Name(iro) = pm.Text) Then
                                 gm = my.Ident(iro)
                                 Exit For
                             End If

@@ -151,11 +151,13 @@ Public Class PluginXTests
         Dim before = File.ReadAllBytes(mapfile)
         Ctl(0, 0).Text = "5000000000" : Ctl(0, 1).Text = "40000"
         CType(Ctl(0, 4), ComboBox).SelectedIndex = -1 : Ctl(0, 4).Text = "no such item"
+        CType(Ctl(0, 6), ComboBox).SelectedIndex = -1 : Ctl(0, 6).Text = "no such tag"
         Ctl(1, 5).Text = "44"
         Assert.Equal(2, MessageBoxes.Count(Sub() p.Plugins(mapfile)))
         Dim after = File.ReadAllBytes(mapfile)
         Assert.Equal(before.Skip(100).Take(6), after.Skip(100).Take(6))
         Assert.Equal(before.Skip(120).Take(4), after.Skip(120).Take(4))
+        Assert.Equal(-1, BitConverter.ToInt32(after, 124))
         Assert.Equal(44, BitConverter.ToInt32(after, 500))
     End Sub
 
