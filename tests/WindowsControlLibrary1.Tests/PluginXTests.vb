@@ -107,11 +107,12 @@ Public Class PluginXTests
         types.SelectedIndex = types.FindStringExact("weap")
         Assert.Equal({"gun", "rifle", "Nulled Out"}, CType(Ctl(0, 6), ComboBox).Items.Cast(Of String))
         ' A redraw that reads another type into an Ident on a tab that is not selected.
-        Dim other = Draw("1.Int32-0-60" & vbLf & "1.Tab-0-Other" & vbLf & "1.Ident-24-100")
+        Const identOnTab2 = "1.Int32-0-60" & vbLf & "1.Tab-0-Other" & vbLf & "1.Ident-24-100"
+        Dim other = Draw(identOnTab2)
         Using w As New BinaryWriter(File.OpenWrite(mapfile))
             w.Seek(124, SeekOrigin.Begin) : w.Write(&H1003)
         End Using
-        Assert.Equal(0, MessageBoxes.Count(Sub() Draw("1.Int32-0-60" & vbLf & "1.Tab-0-Other" & vbLf & "1.Ident-24-100", other)))
+        Assert.Equal(0, MessageBoxes.Count(Sub() Draw(identOnTab2, other)))
         Assert.Equal({"mode", "head"}, {other.TabPages(1).Controls(0).Text, other.TabPages(1).Controls(1).Text})
         Assert.Equal({"head", "Nulled Out"}, CType(other.TabPages(1).Controls(1), ComboBox).Items.Cast(Of String))
     End Sub
@@ -163,11 +164,8 @@ Public Class PluginXTests
 
     <Fact>
     Public Sub PadsAStringAheadOfABlockToItsOwnLength()
-        File.WriteAllText(Path.Combine(dir, "short.txt"), "1.String-0-100-8" & vbLf & "1.Reflexive-48-20-100" & vbLf & "2.Int32-0-60" & vbLf)
         Dim before = File.ReadAllBytes(mapfile)
-        PluginX.PluginData.Drawn = False
-        Dim other As New TabControl
-        p.Plugin(mapfile, Path.Combine(dir, "short.txt"), other)
+        Dim other = Draw("1.String-0-100-8" & vbLf & "1.Reflexive-48-20-100" & vbLf & "2.Int32-0-60" & vbLf)
         other.TabPages(0).Controls(0).Text = "ab"
         p.Plugins(mapfile)
         Dim after = File.ReadAllBytes(mapfile)
