@@ -155,7 +155,7 @@ Public Class PluginX
         ''' disabled.
         ''' </summary>
         Sub Plugin(ByVal filename As String, ByVal pathofplugin As String, ByRef pluginpanel As TabControl)
-            Dim fs As FileStream = Nothing, filesussy As FileStream = Nothing
+            Dim fs As FileStream = Nothing, mapstream As FileStream = Nothing
             Try
                 ' The panel stays disabled until the pass reaches done. The DoEvents calls let the
                 ' form repaint without taking input.
@@ -172,24 +172,24 @@ Public Class PluginX
                 ' OpenOrCreate leaves a missing plugin file as an empty file, and the length check
                 ' below then ends the pass with nothing drawn.
                 fs = New System.IO.FileStream(pathofplugin, IO.FileMode.OpenOrCreate)
-                filesussy = New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                mapstream = New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                 If fs.Length < 1 Then
                     fs.Close()
-                    filesussy.Close()
+                    mapstream.Close()
                     Exit Sub
                 End If
 
                 Dim I, z, ps, sep, j, k, f
                 Dim strlines As String
                 Dim Split() As String
-                Dim colontoken As String
-                Dim valu
-                Dim theicount, VVVC
-                Dim JS As Integer
-                Dim code, sdf, codestr, SD
-                Dim reflexive, Reflexive2
-                Dim vB, vB2
-                Dim reflexive2code() As Object
+                Dim rest As String
+                Dim offset
+                Dim fieldline, element
+                Dim elementshift As Integer
+                Dim code, labelindex, codestr, SD
+                Dim layer, Reflexive2
+                Dim ahead, back
+                Dim elementlabels() As Object
                 Dim tabcol, tabrow
 
                 I = 0
@@ -198,8 +198,8 @@ Public Class PluginX
                 ' Controls are built only on the first pass for a tag. Later passes with Drawn set
                 ' reuse the existing controls by position and only refresh their values.
                 If Not PluginData.Drawn Then
-                    ' Kept for test and Plugins, which redraw and save against this panel and file
-                    ' later.
+                    ' Kept for ReflexiveSelectionChange and Plugins, which redraw and save against
+                    ' this panel and file later.
                     map.currentpanel = pluginpanel
                     map.currentpath = filename
                     PluginData.TabXXX(I) = New TabPage
@@ -214,7 +214,7 @@ Public Class PluginX
 
                 I += 1
                 Dim sr As New System.IO.StreamReader(fs)
-                Dim br As BinaryReader = New BinaryReader(filesussy)
+                Dim br As BinaryReader = New BinaryReader(mapstream)
 
 
                 ' Per-tab counts and control records restart on every pass, so a redraw recounts
@@ -253,11 +253,11 @@ Public Class PluginX
                     ' "60".
                     sep = strlines.IndexOf(".") + 1
                     PluginData.Layer(ps) = Val(Mid(strlines, 1, sep - 1))
-                    colontoken = Mid(strlines, sep + 1, Len(strlines) - sep)
+                    rest = Mid(strlines, sep + 1, Len(strlines) - sep)
 
-                    sep = colontoken.IndexOf("-") + 1
-                    PluginData.Type(ps) = Mid(colontoken, 1, sep - 1)
-                    PluginData.Location(ps) = Mid(colontoken, sep + 1, Len(colontoken) - sep)
+                    sep = rest.IndexOf("-") + 1
+                    PluginData.Type(ps) = Mid(rest, 1, sep - 1)
+                    PluginData.Location(ps) = Mid(rest, sep + 1, Len(rest) - sep)
 
                     sep = PluginData.Location(ps).IndexOf("-") + 1
 
@@ -319,19 +319,19 @@ Public Class PluginX
                 PluginData.Reflexives.ReflexiveOffset(0) = my.Offset(map.SelectedTag)
                 tabcol = 10
 
-plazzz:
+drawblock:
                 ' For a block entry, walks from layer 1 down to this entry's layer. At each level
                 ' it takes the nearest preceding Reflexive line of that layer. It reads that
                 ' block's count and pointer from the offset found at the level above, starting
                 ' from the tag's meta offset.
                 If PluginData.Type(f) = "Reflexive" Then
 
-                    valu = my.Offset(map.SelectedTag)
-                    reflexive = 1
+                    offset = my.Offset(map.SelectedTag)
+                    layer = 1
                     z = 0
                     Do
                         If (f >= 0) And (z <= f) Then
-                            If (PluginData.Layer(f - z) = reflexive) And (PluginData.Type(f - z) = "Reflexive") Then
+                            If (PluginData.Layer(f - z) = layer) And (PluginData.Type(f - z) = "Reflexive") Then
                                 j = PluginData.Layer(f - z)
                                 PluginData.Reflexives.RefLoc(j) = f - z
                                 If PluginData.Reflexives.ReflexPosition(f - z) = Nothing Then PluginData.Reflexives.ReflexPosition(f - z) = 0
@@ -342,12 +342,12 @@ plazzz:
                                 If PluginData.ChunkSize(f - z) = 1 Then
 
                                     PluginData.Reflexives.ReflexiveCount(f - z) = 1
-                                    br.BaseStream.Seek(valu + PluginData.Location(f - z), SeekOrigin.Begin)
+                                    br.BaseStream.Seek(offset + PluginData.Location(f - z), SeekOrigin.Begin)
                                     PluginData.ChunkSize(f - z) = br.ReadInt32
 
                                 Else
 
-                                    br.BaseStream.Seek(valu + PluginData.Location(f - z), SeekOrigin.Begin)
+                                    br.BaseStream.Seek(offset + PluginData.Location(f - z), SeekOrigin.Begin)
                                     PluginData.Reflexives.ReflexiveCount(f - z) = br.ReadInt32
                                     ' A count below zero or larger than the file length is treated
                                     ' as an empty block.
@@ -362,9 +362,9 @@ plazzz:
                                 ' shallower layer, skipping the empty block's fields.
                                 If PluginData.Reflexives.ReflexiveCount(f - z) = 0 Then
 
-                                    vB = 1
+                                    ahead = 1
                                     Do
-                                        If (PluginData.Type(f - z + vB) = "Reflexive") And (PluginData.Layer(f - z + vB) <= PluginData.Layer(f - z)) Then
+                                        If (PluginData.Type(f - z + ahead) = "Reflexive") And (PluginData.Layer(f - z + ahead) <= PluginData.Layer(f - z)) Then
                                             Dim l As New Label
                                             l.Text = "Nulled Out Reflexive"
                                             l.BorderStyle = BorderStyle.FixedSingle
@@ -381,22 +381,22 @@ plazzz:
                                             PluginData.Controls.Count += 1
                                             PluginData.Tabs.ControlCount(I - 1) += 1
 
-                                            f = (f - z) + vB
-                                            vB2 = 1
+                                            f = (f - z) + ahead
+                                            back = 1
                                             ' Steps back from that next block line over entries of
                                             ' its layer and over Spacer, Tab and "*" entries.
                                             ' Drawing then resumes at the first of them.
-                                            Do While Not (PluginData.Type(f - vB2) = "Reflexive") And ((PluginData.Layer(f - vB2) = PluginData.Layer(f)) Or (PluginData.Type(f - vB2) = "Spacer") Or (PluginData.Type(f - vB2) = "Tab") Or (PluginData.Type(f - vB2) = "*"))
-                                                vB2 += 1
-                                                If f - vB2 < 0 Then Exit Do
+                                            Do While Not (PluginData.Type(f - back) = "Reflexive") And ((PluginData.Layer(f - back) = PluginData.Layer(f)) Or (PluginData.Type(f - back) = "Spacer") Or (PluginData.Type(f - back) = "Tab") Or (PluginData.Type(f - back) = "*"))
+                                                back += 1
+                                                If f - back < 0 Then Exit Do
                                             Loop
-                                            f = f - vB2 + 1
-                                            GoTo plazzz
+                                            f = f - back + 1
+                                            GoTo drawblock
                                         End If
 
                                         ' If no later block line exists, the label is drawn and
                                         ' the pass finishes.
-                                        If (f - z + vB) = ps Then
+                                        If (f - z + ahead) = ps Then
                                             Dim l As New Label
                                             l.Text = "Nulled Out Reflexive"
                                             l.BorderStyle = BorderStyle.FixedSingle
@@ -414,7 +414,7 @@ plazzz:
                                             PluginData.Tabs.ControlCount(I - 1) += 1
                                             GoTo done
                                         End If
-                                        vB += 1
+                                        ahead += 1
                                     Loop
 
                                 End If
@@ -428,8 +428,8 @@ plazzz:
 
                                 ' Moves to the selected element. Example: chunk size 64 with
                                 ' element 3 selected adds 192.
-                                JS = PluginData.ChunkSize(f - z) * PluginData.Reflexives.ReflexPosition(f - z)
-                                PluginData.Reflexives.ReflexiveOffset(f - z) += JS
+                                elementshift = PluginData.ChunkSize(f - z) * PluginData.Reflexives.ReflexPosition(f - z)
+                                PluginData.Reflexives.ReflexiveOffset(f - z) += elementshift
 
                                 ' The element-0 offset is stored only while element 0 is selected,
                                 ' so otherwise the value from an earlier pass is kept. The combo
@@ -438,25 +438,25 @@ plazzz:
 
                                 ' Reaching this entry's own layer ends the walk. Field lines start
                                 ' right after the block line.
-                                If reflexive = PluginData.Layer(f) Then
+                                If layer = PluginData.Layer(f) Then
                                     f += 1
                                     Exit Do
                                 End If
 
                                 ' Deeper layers are located inside the element just chosen at this
                                 ' layer.
-                                valu = PluginData.Reflexives.ReflexiveOffset(f - z)
+                                offset = PluginData.Reflexives.ReflexiveOffset(f - z)
 
 
                                 z = -1
-                                reflexive += 1
+                                layer += 1
 
                             End If
                             z += 1
                         End If
                     Loop
 
-                    Dim a3 As New ComboBox
+                    Dim blockcombo As New ComboBox
                     Dim r As Integer = 60
 
                     ' The block line's OtherStuff sets the combo width, which defaults to 60.
@@ -468,53 +468,53 @@ plazzz:
 
                     ' The combo sits on the current row and advances the column by its width plus
                     ' 2 pixels.
-                    a3.Size = New Size((Val(r)), 20)
-                    a3.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                    blockcombo.Size = New Size((Val(r)), 20)
+                    blockcombo.Location = New Point(tabcol, (10 + (tabrow * 22)))
                     tabcol += (r) + 2
-                    theicount = (f)
-                    VVVC = 0
-                    ReDim reflexive2code(PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1)
+                    fieldline = (f)
+                    element = 0
+                    ReDim elementlabels(PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1)
 
                     ' Each combo item is labelled from the first Script or String field of the
                     ' block, skipping "*" and Label lines. If that field is another type, only
                     ' slot 0 is set. The rest stay Nothing, which concatenates as empty, so those
                     ' items show just the number.
                     Do
-                        If (PluginData.Type(theicount) = "*") Or (PluginData.Type(theicount) = "Label") Then
-                            theicount += 1
+                        If (PluginData.Type(fieldline) = "*") Or (PluginData.Type(fieldline) = "Label") Then
+                            fieldline += 1
                         Else
-                            reflexive2code(VVVC) = ""
-                            If (PluginData.Type(theicount) = "Script") Or (PluginData.Type(theicount) = "String") Then
-                                If PluginData.Type(theicount) = "Script" Then
-                                    code = (PluginData.Reflexives.MainReflexiveOffset(Reflexive2)) + PluginData.Location(theicount) + ((PluginData.ChunkSize(Reflexive2) * VVVC))
+                            elementlabels(element) = ""
+                            If (PluginData.Type(fieldline) = "Script") Or (PluginData.Type(fieldline) = "String") Then
+                                If PluginData.Type(fieldline) = "Script" Then
+                                    code = (PluginData.Reflexives.MainReflexiveOffset(Reflexive2)) + PluginData.Location(fieldline) + ((PluginData.ChunkSize(Reflexive2) * element))
                                     br.BaseStream.Seek(code, SeekOrigin.Begin)
-                                    sdf = br.ReadInt16
-                                    If sdf < 0 Then
-                                        sdf *= -1
+                                    labelindex = br.ReadInt16
+                                    If labelindex < 0 Then
+                                        labelindex *= -1
                                     End If
-                                    If sdf < item.itemname.Length Then
-                                        reflexive2code(VVVC) = " - " + (item.itemname(sdf))
+                                    If labelindex < item.itemname.Length Then
+                                        elementlabels(element) = " - " + (item.itemname(labelindex))
                                     End If
 
 
                                     ' Goes back to the first field line to read the same field
                                     ' from the next element.
-                                    theicount = (f)
-                                    VVVC += 1
-                                    If Not VVVC = PluginData.Reflexives.ReflexiveCount(Reflexive2) Then
+                                    fieldline = (f)
+                                    element += 1
+                                    If Not element = PluginData.Reflexives.ReflexiveCount(Reflexive2) Then
                                         Continue Do
                                     End If
 
 
                                 Else
-                                    br.BaseStream.Seek((PluginData.Reflexives.MainReflexiveOffset(Reflexive2)) + PluginData.Location(theicount) + ((PluginData.ChunkSize(Reflexive2) * VVVC)), SeekOrigin.Begin)
-                                    codestr = br.ReadChars(PluginData.OtherStuff(theicount))
+                                    br.BaseStream.Seek((PluginData.Reflexives.MainReflexiveOffset(Reflexive2)) + PluginData.Location(fieldline) + ((PluginData.ChunkSize(Reflexive2) * element)), SeekOrigin.Begin)
+                                    codestr = br.ReadChars(PluginData.OtherStuff(fieldline))
 
-                                    reflexive2code(VVVC) = " - " + codestr
+                                    elementlabels(element) = " - " + codestr
 
-                                    theicount = (f)
-                                    VVVC += 1
-                                    If Not VVVC = PluginData.Reflexives.ReflexiveCount(Reflexive2) Then
+                                    fieldline = (f)
+                                    element += 1
+                                    If Not element = PluginData.Reflexives.ReflexiveCount(Reflexive2) Then
                                         Continue Do
                                     End If
                                 End If
@@ -527,15 +527,15 @@ plazzz:
                     Loop
 
                     For SD = 0 To PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
-                        a3.Items.Add(Trim(Str(SD)) + reflexive2code(SD))
+                        blockcombo.Items.Add(Trim(Str(SD)) + elementlabels(SD))
                     Next
                     ' A stored position beyond a shorter block falls back to element 0.
                     If PluginData.Reflexives.ReflexPosition(Reflexive2) > (PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1) Then PluginData.Reflexives.ReflexPosition(Reflexive2) = 0
-                    a3.SelectedIndex = PluginData.Reflexives.ReflexPosition(Reflexive2)
-                    a3.BackColor = Color.Cornsilk
-                    AddHandler a3.SelectedIndexChanged, AddressOf test
+                    blockcombo.SelectedIndex = PluginData.Reflexives.ReflexPosition(Reflexive2)
+                    blockcombo.BackColor = Color.Cornsilk
+                    AddHandler blockcombo.SelectedIndexChanged, AddressOf ReflexiveSelectionChange
                     If Not PluginData.Drawn Then
-                        PluginData.TabXXX(I - 1).Controls.Add(a3)
+                        PluginData.TabXXX(I - 1).Controls.Add(blockcombo)
                     Else
                         Dim G As ComboBox
                         ' When redrawing, the control at this tab's running count must be the
@@ -546,18 +546,18 @@ plazzz:
                         G.Items.Clear()
 
                         For SD = 0 To PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
-                            G.Items.Add(Trim(Str(SD)) + reflexive2code(SD))
+                            G.Items.Add(Trim(Str(SD)) + elementlabels(SD))
                         Next
                         ' The handler is detached while the selection is restored. Otherwise
-                        ' setting SelectedIndex would fire test, which calls Plugin again from
-                        ' inside this pass.
-                        RemoveHandler G.SelectedIndexChanged, AddressOf test
+                        ' setting SelectedIndex would fire ReflexiveSelectionChange, which calls
+                        ' Plugin again from inside this pass.
+                        RemoveHandler G.SelectedIndexChanged, AddressOf ReflexiveSelectionChange
                         G.SelectedIndex = PluginData.Reflexives.ReflexPosition(Reflexive2)
-                        AddHandler G.SelectedIndexChanged, AddressOf test
+                        AddHandler G.SelectedIndexChanged, AddressOf ReflexiveSelectionChange
 
                     End If
-                    ' Records where this block's combo sits, so test can read every block
-                    ' selection back before redrawing.
+                    ' Records where this block's combo sits, so ReflexiveSelectionChange can read
+                    ' every block selection back before redrawing.
                     PluginData.Controls.ReflexiveControlNumber(PluginData.Controls.ReflexCount) = PluginData.Tabs.ControlCount(I - 1)
                     PluginData.Controls.ReflexiveControlLoc2(PluginData.Controls.ReflexCount) = Reflexive2
                     PluginData.Controls.ReflexiveTab(PluginData.Controls.ReflexCount) = I - 1
@@ -576,7 +576,7 @@ plazzz:
                     End If
 
                     If PluginData.Type(f) = "Reflexive" Then
-                        GoTo plazzz
+                        GoTo drawblock
                     End If
                     If PluginData.Type(f) = "Tab" Then
                         If Not PluginData.Drawn Then
@@ -639,17 +639,17 @@ plazzz:
                         ' Plain fields are read at the current block element's offset plus the
                         ' field's Location.
                         br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
-                        Dim fx1
-                        fx1 = br.ReadSingle
+                        Dim number
+                        number = br.ReadSingle
                         Dim t As New TextBox
-                        t.Text = fx1
+                        t.Text = number
                         t.BorderStyle = BorderStyle.FixedSingle
                         t.Size = New Size(PluginData.ChunkSize(f), 20)
                         t.Location = New Point(tabcol, (10 + (tabrow * 22)))
                         If Not PluginData.Drawn Then
                             PluginData.TabXXX(I - 1).Controls.Add(t)
                         Else
-                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = fx1
+                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = number
                         End If
                         If k < PluginData.Reflexives.ReflexiveCount(Reflexive2) Then k = PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
                         tabcol += PluginData.ChunkSize(f) + 2
@@ -662,11 +662,11 @@ plazzz:
                     If PluginData.Type(f) = "Int16" Then
 
                         br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
-                        Dim fk1
-                        fk1 = br.ReadInt16
+                        Dim number
+                        number = br.ReadInt16
 
                         Dim t As New TextBox
-                        t.Text = fk1
+                        t.Text = number
                         t.BorderStyle = BorderStyle.FixedSingle
 
                         t.Size = New Size(PluginData.ChunkSize(f), 20)
@@ -674,7 +674,7 @@ plazzz:
                         If Not PluginData.Drawn Then
                             PluginData.TabXXX(I - 1).Controls.Add(t)
                         Else
-                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = fk1
+                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = number
                         End If
                         If k < PluginData.Reflexives.ReflexiveCount(Reflexive2) Then k = PluginData.Reflexives.ReflexiveCount(Reflexive2) - 1
                         tabcol += PluginData.ChunkSize(f) + 2
@@ -687,11 +687,11 @@ plazzz:
                     If PluginData.Type(f) = "Int32" Then
 
                         br.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f), SeekOrigin.Begin)
-                        Dim fk1
-                        fk1 = br.ReadInt32
+                        Dim number
+                        number = br.ReadInt32
 
                         Dim t As New TextBox
-                        t.Text = fk1
+                        t.Text = number
                         t.BorderStyle = BorderStyle.FixedSingle
 
                         t.Size = New Size(PluginData.ChunkSize(f), 20)
@@ -699,7 +699,7 @@ plazzz:
                         If Not PluginData.Drawn Then
                             PluginData.TabXXX(I - 1).Controls.Add(t)
                         Else
-                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = fk1
+                            PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = number
                         End If
 
                         tabcol += PluginData.ChunkSize(f) + 2
@@ -710,14 +710,14 @@ plazzz:
                     End If
 
                     If PluginData.Type(f) = "Script" Then
-                        Dim valu2 = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
-                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
-                        Dim ghj
+                        Dim fieldoffset = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        br.BaseStream.Seek(fieldoffset, SeekOrigin.Begin)
+                        Dim itemindex
                         ' The value is an index into the item name list. A negative value is used
                         ' by its magnitude.
-                        ghj = br.ReadInt16
-                        If ghj < 0 Then
-                            ghj *= -1
+                        itemindex = br.ReadInt16
+                        If itemindex < 0 Then
+                            itemindex *= -1
                         End If
                         ' An "Invisible" Script field draws nothing and is not counted, so it is
                         ' never written back.
@@ -725,23 +725,23 @@ plazzz:
                             Dim s As New ComboBox
                             s.Size = New Size(PluginData.ChunkSize(f), 20)
                             s.Location = New Point(tabcol, (10 + (tabrow * 22)))
-                            Dim bfg
+                            Dim itemno
 
-                            For bfg = 0 To map.ItemCount - 1
-                                s.Items.Add(item.itemname(bfg))
+                            For itemno = 0 To map.ItemCount - 1
+                                s.Items.Add(item.itemname(itemno))
                             Next
-                            If Not (ghj = -1) And (ghj < map.ItemCount) Then s.SelectedIndex = (ghj)
+                            If Not (itemindex = -1) And (itemindex < map.ItemCount) Then s.SelectedIndex = (itemindex)
 
                             If Not PluginData.Drawn Then
                                 PluginData.TabXXX(I - 1).Controls.Add(s)
                             Else
                                 Dim m As ComboBox
                                 m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
-                                If ghj <> -1 Then m.SelectedIndex = ghj
+                                If itemindex <> -1 Then m.SelectedIndex = itemindex
                             End If
                             tabcol += (PluginData.ChunkSize(f) + 2)
                             PluginData.Controls.Type(PluginData.Controls.Count) = "Script"
-                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = valu2
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = fieldoffset
                             PluginData.Controls.Count += 1
                             PluginData.Tabs.ControlCount(I - 1) += 1
                         End If
@@ -754,18 +754,18 @@ plazzz:
                         ' OtherStuff is the fixed character length of the field. It also caps what
                         ' can be typed. "Invisible" in OtherOtherStuff hides the field, and it is
                         ' then not counted or saved.
-                        Dim readmefweds As Object = br.ReadChars(PluginData.OtherStuff(f))
+                        Dim chars As Object = br.ReadChars(PluginData.OtherStuff(f))
                         If Not PluginData.OtherOtherStuff(f) = "Invisible" Then
                             Dim s As New TextBox
                             s.MaxLength = PluginData.OtherStuff(f)
-                            s.Text = readmefweds
+                            s.Text = chars
                             s.BorderStyle = BorderStyle.FixedSingle
                             s.Size = New Size(PluginData.ChunkSize(f), 20)
                             s.Location = New Point(tabcol, (10 + (tabrow * 22)))
                             If Not PluginData.Drawn Then
                                 PluginData.TabXXX(I - 1).Controls.Add(s)
                             Else
-                                PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = readmefweds
+                                PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1)).Text = chars
                             End If
                             tabcol += (PluginData.ChunkSize(f)) + 2
 
@@ -779,62 +779,62 @@ plazzz:
                     End If
                     If PluginData.Type(f) = "Flag" Then
 
-                        valu = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
-                        br.BaseStream.Seek(valu, SeekOrigin.Begin)
+                        offset = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        br.BaseStream.Seek(offset, SeekOrigin.Begin)
                         Dim flagcode() As Byte = br.ReadBytes(4)
 
                         ' BitArray numbers bit 0 as the lowest bit of the first byte, so bit n is
                         ' bit n mod 8 of byte n \ 8.
-                        Dim BytesMore As New BitArray(flagcode)
+                        Dim bits As New BitArray(flagcode)
                         Dim bitnum
                         ' Each of the 32 bits takes its own row, with a checkbox followed by a
                         ' label. That makes 64 records, which Plugins relies on.
                         For bitnum = 0 To 31
-                            Dim xyc As New CheckBox
-                            Dim rty
-                            If BytesMore.Item(bitnum) Then xyc.Checked = True
-                            xyc.Size = New Size(PluginData.ChunkSize(f), 20)
-                            xyc.Location = New Point(tabcol, (10 + (tabrow * 22)))
-                            Dim Clawl As New Label
-                            Clawl.Size = New Size(200, 20)
-                            Clawl.Location = New Point(tabcol + 5 + PluginData.ChunkSize(f), (10 + (tabrow * 22)))
-                            Clawl.Text = Convert.ToString(bitnum) + ". "
-                            Clawl.TextAlign = ContentAlignment.MiddleLeft
-                            Clawl.BorderStyle = BorderStyle.FixedSingle
-                            Clawl.BackColor = Color.CornflowerBlue
-                            Dim po As String = ""
-                            Dim we As Integer
+                            Dim bitbox As New CheckBox
+                            Dim pairno
+                            If bits.Item(bitnum) Then bitbox.Checked = True
+                            bitbox.Size = New Size(PluginData.ChunkSize(f), 20)
+                            bitbox.Location = New Point(tabcol, (10 + (tabrow * 22)))
+                            Dim bitlabel As New Label
+                            bitlabel.Size = New Size(200, 20)
+                            bitlabel.Location = New Point(tabcol + 5 + PluginData.ChunkSize(f), (10 + (tabrow * 22)))
+                            bitlabel.Text = Convert.ToString(bitnum) + ". "
+                            bitlabel.TextAlign = ContentAlignment.MiddleLeft
+                            bitlabel.BorderStyle = BorderStyle.FixedSingle
+                            bitlabel.BackColor = Color.CornflowerBlue
+                            Dim pair As String = ""
+                            Dim pairbit As Integer
 
                             ' Names are looked up in the "bit|name" fields, from field 3 on.
                             If PluginData.Split(f).Length > 3 Then
-                                For rty = 0 To ((PluginData.Split(f).Length) - 4)
-                                    po = PluginData.Split(f)(rty + 3)
-                                    Dim ar() As Object = po.Split("|"c)
-                                    we = Val(ar(0))
-                                    If we = bitnum Then
-                                        Clawl.Text += ar(1)
+                                For pairno = 0 To ((PluginData.Split(f).Length) - 4)
+                                    pair = PluginData.Split(f)(pairno + 3)
+                                    Dim ar() As Object = pair.Split("|"c)
+                                    pairbit = Val(ar(0))
+                                    If pairbit = bitnum Then
+                                        bitlabel.Text += ar(1)
                                         Exit For
                                     End If
                                 Next
                             End If
                             If Not PluginData.Drawn Then
-                                PluginData.TabXXX(I - 1).Controls.Add(xyc)
-                                PluginData.TabXXX(I - 1).Controls.Add(Clawl)
+                                PluginData.TabXXX(I - 1).Controls.Add(bitbox)
+                                PluginData.TabXXX(I - 1).Controls.Add(bitlabel)
                             Else
-                                Dim ass As CheckBox
-                                ass = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
+                                Dim drawnbox As CheckBox
+                                drawnbox = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
                                 ' On a redraw only the checkbox is refreshed, and the label text
                                 ' stays as first drawn.
-                                ass.Checked = xyc.Checked
+                                drawnbox.Checked = bitbox.Checked
                             End If
                             tabrow += 1
                             PluginData.Controls.Type(PluginData.Controls.Count) = "Flag"
-                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = valu
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = offset
                             PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
                             PluginData.Controls.Count += 1
                             PluginData.Tabs.ControlCount(I - 1) += 1
                             PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
-                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = valu
+                            PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = offset
                             PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
                             PluginData.Controls.Count += 1
                             PluginData.Tabs.ControlCount(I - 1) += 1
@@ -843,27 +843,27 @@ plazzz:
 
                     End If
                     If PluginData.Type(f) = "Ident" Then
-                        Dim valu2 = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
-                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
-                        Dim bodd
-                        bodd = br.ReadInt32
-                        Dim cde = FindByID((bodd))
+                        Dim fieldoffset = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
+                        br.BaseStream.Seek(fieldoffset, SeekOrigin.Begin)
+                        Dim ident
+                        ident = br.ReadInt32
+                        Dim tagindex = FindByID((ident))
 
                         ' The type combo must come directly before the name combo.
                         ' PluginIdentTagTypeChange finds the name combo at the next index, and
                         ' Plugins finds the type combo one index back.
                         Dim s As New ComboBox
-                        Dim z33
-                        For z33 = 0 To map.TagTypes.Length - 1
-                            s.Items.Add(map.TagTypes(z33))
+                        Dim typeno
+                        For typeno = 0 To map.TagTypes.Length - 1
+                            s.Items.Add(map.TagTypes(typeno))
                         Next
                         s.Sorted = True
                         ' With no matching tag, index 0 of the sorted list is selected. The name
                         ' list below is filled from that same first type.
-                        If Not cde = -1 Then
+                        If Not tagindex = -1 Then
                             ' FindString matches by case-insensitive prefix and returns -1 when
                             ' nothing matches, which leaves no selection.
-                            s.SelectedIndex = s.FindString(my.TagType(cde), 0)
+                            s.SelectedIndex = s.FindString(my.TagType(tagindex), 0)
                         Else
                             s.SelectedIndex = 0
                         End If
@@ -880,8 +880,8 @@ plazzz:
                             ' On a redraw, changing the type selection fires
                             ' PluginIdentTagTypeChange, which refills the name combo. The name is
                             ' therefore set only after the type.
-                            If Not cde = -1 Then
-                                m.SelectedIndex = m.FindString(my.TagType(cde), 0)
+                            If Not tagindex = -1 Then
+                                m.SelectedIndex = m.FindString(my.TagType(tagindex), 0)
                             Else
                                 m.SelectedIndex = 0
                             End If
@@ -897,10 +897,10 @@ plazzz:
 
                         Dim s2 As New ComboBox
                         s2.Items.Clear()
-                        If Not cde = -1 Then
+                        If Not tagindex = -1 Then
                             Dim xi
                             For xi = 0 To map.MetaCount - 1
-                                If Not my.TagType(cde) <> my.TagType(xi) Then s2.Items.Add(my.Name(xi))
+                                If Not my.TagType(tagindex) <> my.TagType(xi) Then s2.Items.Add(my.Name(xi))
                             Next
                         Else
                             Dim xi
@@ -915,8 +915,8 @@ plazzz:
                         s2.Sorted = True
                         s2.Sorted = False
                         s2.Items.Add("Nulled Out")
-                        If Not cde = -1 Then
-                            s2.SelectedIndex = s2.FindString(my.Name(cde), -1)
+                        If Not tagindex = -1 Then
+                            s2.SelectedIndex = s2.FindString(my.Name(tagindex), -1)
                         Else
                             s2.SelectedIndex = s2.FindString("Nulled Out", -1)
                         End If
@@ -929,15 +929,15 @@ plazzz:
                         Else
                             Dim m As ComboBox
                             m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
-                            If Not cde = -1 Then
-                                m.SelectedIndex = m.FindString(my.Name(cde), -1)
+                            If Not tagindex = -1 Then
+                                m.SelectedIndex = m.FindString(my.Name(tagindex), -1)
                             Else
                                 m.SelectedIndex = m.FindString("Nulled Out", -1)
                             End If
                         End If
                         tabcol += (PluginData.ChunkSize(f) + 2)
                         PluginData.Controls.Type(PluginData.Controls.Count) = "Ident"
-                        PluginData.Controls.Ident(PluginData.Controls.Count) = cde
+                        PluginData.Controls.Ident(PluginData.Controls.Count) = tagindex
                         PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.Location(f)
                         PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = f
                         PluginData.Controls.ControlNumber(PluginData.Controls.Count) = PluginData.Tabs.ControlCount(I - 1)
@@ -954,40 +954,40 @@ plazzz:
                         ' Location: a count, then a pointer. ChunkSize is the element size,
                         ' OtherStuff the offset of the label field, OtherCrap the combo width,
                         ' OtherOtherCrap "Ident" or "String", and OtherShit the string length.
-                        Dim valu2 = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.OtherOtherStuff(f)
-                        Dim firsti
-                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
-                        firsti = br.ReadInt16
-                        valu2 = my.Offset(map.SelectedTag) + PluginData.Location(f)
-                        br.BaseStream.Seek(valu2, SeekOrigin.Begin)
-                        Dim num2 As Object = br.ReadInt32
+                        Dim fieldoffset = PluginData.Reflexives.ReflexiveOffset(Reflexive2) + PluginData.OtherOtherStuff(f)
+                        Dim chosen
+                        br.BaseStream.Seek(fieldoffset, SeekOrigin.Begin)
+                        chosen = br.ReadInt16
+                        fieldoffset = my.Offset(map.SelectedTag) + PluginData.Location(f)
+                        br.BaseStream.Seek(fieldoffset, SeekOrigin.Begin)
+                        Dim listcount As Object = br.ReadInt32
                         ' Same range rule as a block count: values outside 0 to the file length
                         ' give an empty list.
-                        If num2 < 0 OrElse num2 > br.BaseStream.Length Then
-                            num2 = 0
+                        If listcount < 0 OrElse listcount > br.BaseStream.Length Then
+                            listcount = 0
                         End If
-                        Dim vui As Object = Convert.ToInt64(br.ReadUInt32()) - map.SecondaryMagic
+                        Dim listoffset As Object = Convert.ToInt64(br.ReadUInt32()) - map.SecondaryMagic
                         Dim codes() As Object
-                        ReDim codes(num2 - 1)
+                        ReDim codes(listcount - 1)
                         Dim s As New ComboBox
-                        Dim I33
-                        For I33 = 0 To (num2 - 1)
+                        Dim elementno
+                        For elementno = 0 To (listcount - 1)
                             If PluginData.OtherOtherCrap(f) = "Ident" Then
-                                br.BaseStream.Seek(vui + (I33 * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
+                                br.BaseStream.Seek(listoffset + (elementno * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
                                 Dim idcode
                                 idcode = br.ReadInt32
                                 If idcode = -1 OrElse FindByID(idcode) = -1 Then
-                                    codes(I33) = "Nulled Out"
+                                    codes(elementno) = "Nulled Out"
                                 Else
-                                    codes(I33) = my.Name(FindByID((idcode)))
+                                    codes(elementno) = my.Name(FindByID((idcode)))
 
                                 End If
-                                s.Items.Add(Trim(Str(I33)) + " - " + codes(I33))
+                                s.Items.Add(Trim(Str(elementno)) + " - " + codes(elementno))
                             ElseIf PluginData.OtherOtherCrap(f) = "String" Then
-                                br.BaseStream.Seek(vui + (I33 * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
-                                Dim switchigns As String = New String(br.ReadChars(PluginData.OtherShit(f)))
-                                codes(I33) = switchigns
-                                s.Items.Add(Trim(Str(I33)) + " - " + codes(I33))
+                                br.BaseStream.Seek(listoffset + (elementno * PluginData.ChunkSize(f)) + PluginData.OtherStuff(f), SeekOrigin.Begin)
+                                Dim labeltext As String = New String(br.ReadChars(PluginData.OtherShit(f)))
+                                codes(elementno) = labeltext
+                                s.Items.Add(Trim(Str(elementno)) + " - " + codes(elementno))
                             End If
                         Next
 
@@ -997,10 +997,10 @@ plazzz:
                         ' -1.
                         s.Items.Add("None")
 
-                        If firsti = -1 Then
-                            s.SelectedIndex = (num2)
+                        If chosen = -1 Then
+                            s.SelectedIndex = (listcount)
                         Else
-                            s.SelectedIndex = (firsti)
+                            s.SelectedIndex = (chosen)
                         End If
                         s.Size = New Size((PluginData.OtherCrap(f)), 20)
                         s.Location = New Point(tabcol, (10 + (tabrow * 22)))
@@ -1010,10 +1010,10 @@ plazzz:
                         Else
                             Dim m As ComboBox
                             m = PluginData.TabXXX(I - 1).Controls(PluginData.Tabs.ControlCount(I - 1))
-                            If firsti = -1 Then
-                                m.SelectedIndex = (num2)
+                            If chosen = -1 Then
+                                m.SelectedIndex = (listcount)
                             Else
-                                m.SelectedIndex = (firsti)
+                                m.SelectedIndex = (chosen)
 
                             End If
 
@@ -1030,7 +1030,7 @@ plazzz:
                     End If
                     f += 1
                     If (Not PluginData.Layer(f) = j) And (PluginData.Type(f) = "Reflexive") Then
-                        GoTo plazzz
+                        GoTo drawblock
                     End If
 
                     Application.DoEvents()
@@ -1038,12 +1038,12 @@ plazzz:
 
 done:
                 br.Close()
-                filesussy.Close()
+                mapstream.Close()
                 pluginpanel.Enabled = True
                 PluginData.Drawn = True
             Catch ex As Exception
                 If fs IsNot Nothing Then fs.Close()
-                If filesussy IsNot Nothing Then filesussy.Close()
+                If mapstream IsNot Nothing Then mapstream.Close()
                 MsgBox(ex.Message)
             End Try
 
@@ -1054,22 +1054,22 @@ done:
 
         End Sub
 
-        Private Sub test(ByVal sender As Object, ByVal e As System.EventArgs)
+        Private Sub ReflexiveSelectionChange(ByVal sender As Object, ByVal e As System.EventArgs)
             Dim c As ComboBox
             c = sender
-            Dim nm
+            Dim blockno
 
-            For nm = 0 To PluginData.Controls.ReflexCount - 1
-                Dim dfg As ComboBox
+            For blockno = 0 To PluginData.Controls.ReflexCount - 1
+                Dim blockcombo As ComboBox
                 ' Reads every block combo, not only the sender, so all nested selections are kept
                 ' when the form is rebuilt.
-                dfg = PluginData.TabXXX(PluginData.Controls.ReflexiveTab(nm)).Controls(PluginData.Controls.ReflexiveControlNumber(nm))
-                PluginData.Reflexives.ReflexPosition(PluginData.Controls.ReflexiveControlLoc2(nm)) = dfg.SelectedIndex
+                blockcombo = PluginData.TabXXX(PluginData.Controls.ReflexiveTab(blockno)).Controls(PluginData.Controls.ReflexiveControlNumber(blockno))
+                PluginData.Reflexives.ReflexPosition(PluginData.Controls.ReflexiveControlLoc2(blockno)) = blockcombo.SelectedIndex
             Next
             ' The redraw always uses the plugin named after the selected tag's type in the plugins
             ' folder. Because the tag is unchanged, Drawn stays set and the controls are reused.
-            Dim Q = Application.StartupPath & "\plugins\" + my.TagType(map.SelectedTag) + ".txt"
-            Plugin(map.currentpath, Q, map.currentpanel)
+            Dim pluginpath = Application.StartupPath & "\plugins\" + my.TagType(map.SelectedTag) + ".txt"
+            Plugin(map.currentpath, pluginpath, map.currentpanel)
             ' Focus goes back to the changed combo after the panel was disabled and re-enabled
             ' during the redraw.
             c.Focus()
@@ -1083,18 +1083,18 @@ done:
 
             i = 0
             t = 0
-            Dim I55
+            Dim record
 
-            For I55 = 0 To PluginData.Controls.Count - 1
+            For record = 0 To PluginData.Controls.Count - 1
                 ' A tab with no counted controls is skipped at the start.
                 If PluginData.Tabs.ControlCount(i) = 0 Then
 
                     i += 1
                 End If
-                If PluginData.Controls.Type(I55) = "Int16" Then
+                If PluginData.Controls.Type(record) = "Int16" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
                     Dim writ As Short
                     ' Val returns a Double. Converting it to Short or Integer throws
                     ' OverflowException when the text is outside the field's range: the field
@@ -1108,25 +1108,25 @@ done:
                     write.Close()
                     io.Close()
                 End If
-                If PluginData.Controls.Type(I55) = "Index16" Then
+                If PluginData.Controls.Type(record) = "Index16" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    Dim coco As ComboBox
-                    coco = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(I55))
+                    Dim indexcombo As ComboBox
+                    indexcombo = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(record))
                     Dim writ As Short
-                    writ = Val(coco.SelectedIndex)
+                    writ = Val(indexcombo.SelectedIndex)
 
                     ' Selecting the trailing "None" item writes -1.
-                    If writ = coco.Items.Count - 1 Then writ = -1
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    If writ = indexcombo.Items.Count - 1 Then writ = -1
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
                     write.Write(writ)
                     write.Close()
                     io.Close()
                 End If
-                If PluginData.Controls.Type(I55) = "Int32" Then
+                If PluginData.Controls.Type(record) = "Int32" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
                     Dim writ As Integer
                     Try
                         writ = Val(PluginData.TabXXX(i).Controls(t).Text)
@@ -1137,10 +1137,10 @@ done:
                     write.Close()
                     io.Close()
                 End If
-                If PluginData.Controls.Type(I55) = "Float" Then
+                If PluginData.Controls.Type(record) = "Float" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
                     Dim writ As Single
                     writ = Val(PluginData.TabXXX(i).Controls(t).Text)
                     write.Write(writ)
@@ -1148,42 +1148,42 @@ done:
                     io.Close()
                 End If
                 ' Text that matches an item name exactly takes precedence over the selected index.
-                If PluginData.Controls.Type(I55) = "Script" Then
-                    Dim RIW As Short
-                    Dim ik As Byte
+                If PluginData.Controls.Type(record) = "Script" Then
+                    Dim itemindex As Short
+                    Dim zero As Byte
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
-                    Dim cob As ComboBox
-                    cob = PluginData.TabXXX(i).Controls(t)
-                    Dim ceg As String = PluginData.TabXXX(i).Controls(t).Text
-                    RIW = cob.SelectedIndex
-                    Dim wedrgg
-                    For wedrgg = 0 To map.ItemCount - 1
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
+                    Dim scriptcombo As ComboBox
+                    scriptcombo = PluginData.TabXXX(i).Controls(t)
+                    Dim typed As String = PluginData.TabXXX(i).Controls(t).Text
+                    itemindex = scriptcombo.SelectedIndex
+                    Dim itemno
+                    For itemno = 0 To map.ItemCount - 1
 
-                        If (ceg = item.itemname(wedrgg)) Then RIW = wedrgg
+                        If (typed = item.itemname(itemno)) Then itemindex = itemno
                     Next
 
                     ' A Script field is four bytes: the Int16 index, a zero byte, and the byte
                     ' length of the item name. Example: index 7 named "abc" gives 7, 0, 3. With no
                     ' item chosen the field keeps its bytes.
-                    If RIW <> -1 Then
-                        write.Write(RIW)
-                        ik = 0
-                        Dim ijj As Byte = (Val(Len(item.itemname(RIW))))
-                        write.Write(ik)
-                        write.Write(ijj)
+                    If itemindex <> -1 Then
+                        write.Write(itemindex)
+                        zero = 0
+                        Dim namelength As Byte = (Val(Len(item.itemname(itemindex))))
+                        write.Write(zero)
+                        write.Write(namelength)
                     End If
                     write.Close()
                     io.Close()
                 End If
-                If PluginData.Controls.Type(I55) = "String" Then
+                If PluginData.Controls.Type(record) = "String" Then
 
 
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     ' ASCII writes one byte per character, and a character outside it as "?".
                     Dim write As StreamWriter = New StreamWriter(io, System.Text.Encoding.ASCII)
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
                     Dim writ As String
                     writ = PluginData.TabXXX(i).Controls(t).Text
                     write.Write(writ)
@@ -1191,80 +1191,80 @@ done:
                     io.Close()
                     io = New System.IO.FileStream(filename, FileMode.Open)
                     Dim write2 As BinaryWriter = New BinaryWriter(io)
-                    write2.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55) + Len(writ), SeekOrigin.Begin)
+                    write2.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record) + Len(writ), SeekOrigin.Begin)
 
-                    Dim ik As Byte = 0
+                    Dim zero As Byte = 0
                     ' Pads the rest of the fixed-length field with zero bytes, counting one byte
                     ' per character. Example: a 32-character field holding "abc" gets 29 zeros.
-                    Dim ijk = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(I55)) - Len(writ)
-                    Dim ijn
-                    For ijn = 0 To ijk - 1
+                    Dim padding = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(record)) - Len(writ)
+                    Dim n
+                    For n = 0 To padding - 1
 
-                        write2.Write(ik)
+                        write2.Write(zero)
                     Next
                     write2.Close()
                     io.Close()
                 End If
-                If PluginData.Controls.Type(I55) = "Flag" Then
+                If PluginData.Controls.Type(record) = "Flag" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    Dim vyy = PluginData.Controls.ReflexiveOffset(I55)
+                    Dim offset = PluginData.Controls.ReflexiveOffset(record)
                     ' The original four bytes are read first, and only the 32 bits shown are
                     ' overwritten.
                     Dim read As BinaryReader = New BinaryReader(io)
-                    Dim uytu() As Byte
-                    read.BaseStream.Seek(vyy, SeekOrigin.Begin)
-                    uytu = read.ReadBytes(4)
-                    Dim BytesMore As New BitArray(uytu)
-                    Dim pdg(3) As Byte
-                    Dim vbn As Integer = 0
+                    Dim oldbytes() As Byte
+                    read.BaseStream.Seek(offset, SeekOrigin.Begin)
+                    oldbytes = read.ReadBytes(4)
+                    Dim bits As New BitArray(oldbytes)
+                    Dim newbytes(3) As Byte
+                    Dim bitno As Integer = 0
                     Do
-                        Dim xyc As CheckBox
+                        Dim bitbox As CheckBox
                         ' Checkboxes and labels alternate, so bit n's checkbox is two times n
                         ' positions after the first one, which sits at t.
-                        xyc = PluginData.TabXXX(i).Controls(t + (vbn * 2))
+                        bitbox = PluginData.TabXXX(i).Controls(t + (bitno * 2))
                         Dim cng As Boolean = False
-                        If xyc.Checked Then cng = True
-                        BytesMore.Item(vbn) = cng
+                        If bitbox.Checked Then cng = True
+                        bits.Item(bitno) = cng
 
 
-                        vbn += 1
-                    Loop Until vbn > 31
-                    BytesMore.CopyTo(pdg, 0)
+                        bitno += 1
+                    Loop Until bitno > 31
+                    bits.CopyTo(newbytes, 0)
 
 
-                    write.BaseStream.Seek(vyy, SeekOrigin.Begin)
-                    write.Write(pdg)
+                    write.BaseStream.Seek(offset, SeekOrigin.Begin)
+                    write.Write(newbytes)
                     write.Close()
                     io.Close()
                     ' Skips this flag's remaining 63 records and controls, 32 checkboxes plus 32
                     ' labels minus the one just handled.
-                    I55 += 63
+                    record += 63
                     t += 63
                 End If
-                If PluginData.Controls.Type(I55) = "Ident" Then
+                If PluginData.Controls.Type(record) = "Ident" Then
                     Dim io As New System.IO.FileStream(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim write As BinaryWriter = New BinaryWriter(io)
-                    Dim pp As ComboBox
-                    pp = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(I55) - 1)
-                    Dim pm As ComboBox
-                    pm = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(I55))
+                    Dim typecombo As ComboBox
+                    typecombo = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(record) - 1)
+                    Dim namecombo As ComboBox
+                    namecombo = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(record))
 
-                    Dim gm As Integer = -1
+                    Dim ident As Integer = -1
                     ' "Nulled Out" writes -1. So does any type and name pair with no matching tag,
                     ' typed or with nothing chosen, and the first match wins.
-                    If Not pm.Text = "Nulled Out" Then
-                        Dim iro
-                        For iro = 0 To map.MetaCount - 1
-                            If (my.TagType(iro) = pp.Text) And (my.Name(iro) = pm.Text) Then
-                                gm = my.Ident(iro)
+                    If Not namecombo.Text = "Nulled Out" Then
+                        Dim tagno
+                        For tagno = 0 To map.MetaCount - 1
+                            If (my.TagType(tagno) = typecombo.Text) And (my.Name(tagno) = namecombo.Text) Then
+                                ident = my.Ident(tagno)
                                 Exit For
                             End If
                         Next
                     End If
 
-                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(I55), SeekOrigin.Begin)
-                    write.Write(gm)
+                    write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(record), SeekOrigin.Begin)
+                    write.Write(ident)
                     write.Close()
                     io.Close()
                 End If
@@ -1304,28 +1304,28 @@ done:
 
         End Function
         Private Sub PluginIdentTagTypeChange(ByVal sender As Object, ByVal e As System.EventArgs)
-            Dim bb As ComboBox
-            bb = sender
+            Dim typecombo As ComboBox
+            typecombo = sender
             ' The name combo must be the very next control on the sender's tab.
-            Dim xv = bb.Parent.Controls.IndexOf(bb)
-            Dim Q As ComboBox
-            Q = bb.Parent.Controls(xv + 1)
-            Q.Items.Clear()
-            Dim Qx
-            For Qx = 0 To map.MetaCount - 1
-                If my.TagType(Qx) = bb.Items(bb.SelectedIndex) Then
-                    Q.Items.Add(my.Name(Qx))
+            Dim index = typecombo.Parent.Controls.IndexOf(typecombo)
+            Dim namecombo As ComboBox
+            namecombo = typecombo.Parent.Controls(index + 1)
+            namecombo.Items.Clear()
+            Dim tagno
+            For tagno = 0 To map.MetaCount - 1
+                If my.TagType(tagno) = typecombo.Items(typecombo.SelectedIndex) Then
+                    namecombo.Items.Add(my.Name(tagno))
                 End If
             Next
 
-            Q.Sorted = True
-            Q.Sorted = False
+            namecombo.Sorted = True
+            namecombo.Sorted = False
 
-            Q.Items.Add("Nulled Out")
+            namecombo.Items.Add("Nulled Out")
 
 
             ' Selects the first name, or "Nulled Out" when the chosen type has no tags.
-            Q.SelectedIndex = 0
+            namecombo.SelectedIndex = 0
 
         End Sub
 
