@@ -241,7 +241,6 @@ Public Class PluginX
                         Exit Do
                     End If
 
-                    ReDim Split(1000)
                     Split = strlines.Split("-"c)
                     ' Keeps every "-" field of the line. Flag entries read their "bit|name" pairs
                     ' from field 3 onward.
@@ -468,7 +467,7 @@ drawblock:
 
                     ' The combo sits on the current row and advances the column by its width plus
                     ' 2 pixels.
-                    blockcombo.Size = New Size((Val(r)), 20)
+                    blockcombo.Size = New Size(r, 20)
                     blockcombo.Location = New Point(tabcol, (10 + (tabrow * 22)))
                     tabcol += (r) + 2
                     fieldline = (f)
@@ -847,7 +846,7 @@ drawblock:
                         br.BaseStream.Seek(fieldoffset, SeekOrigin.Begin)
                         Dim ident
                         ident = br.ReadInt32
-                        Dim tagindex = FindByID((ident))
+                        Dim tagindex = FindByID(ident)
 
                         ' The type combo must come directly before the name combo.
                         ' PluginIdentTagTypeChange finds the name combo at the next index, and
@@ -896,11 +895,10 @@ drawblock:
                         PluginData.Tabs.ControlCount(I - 1) += 1
 
                         Dim s2 As New ComboBox
-                        s2.Items.Clear()
                         If Not tagindex = -1 Then
                             Dim xi
                             For xi = 0 To map.MetaCount - 1
-                                If Not my.TagType(tagindex) <> my.TagType(xi) Then s2.Items.Add(my.Name(xi))
+                                If my.TagType(tagindex) = my.TagType(xi) Then s2.Items.Add(my.Name(xi))
                             Next
                         Else
                             Dim xi
@@ -979,7 +977,7 @@ drawblock:
                                 If idcode = -1 OrElse FindByID(idcode) = -1 Then
                                     codes(elementno) = "Nulled Out"
                                 Else
-                                    codes(elementno) = my.Name(FindByID((idcode)))
+                                    codes(elementno) = my.Name(FindByID(idcode))
 
                                 End If
                                 s.Items.Add(Trim(Str(elementno)) + " - " + codes(elementno))
@@ -1114,7 +1112,7 @@ done:
                     Dim indexcombo As ComboBox
                     indexcombo = PluginData.TabXXX(i).Controls(PluginData.Controls.ControlNumber(record))
                     Dim writ As Short
-                    writ = Val(indexcombo.SelectedIndex)
+                    writ = indexcombo.SelectedIndex
 
                     ' Selecting the trailing "None" item writes -1.
                     If writ = indexcombo.Items.Count - 1 Then writ = -1
@@ -1170,7 +1168,7 @@ done:
                     If itemindex <> -1 Then
                         write.Write(itemindex)
                         zero = 0
-                        Dim namelength As Byte = (Val(Len(item.itemname(itemindex))))
+                        Dim namelength As Byte = Len(item.itemname(itemindex))
                         write.Write(zero)
                         write.Write(namelength)
                     End If
@@ -1223,9 +1221,7 @@ done:
                         ' Checkboxes and labels alternate, so bit n's checkbox is two times n
                         ' positions after the first one, which sits at t.
                         bitbox = PluginData.TabXXX(i).Controls(t + (bitno * 2))
-                        Dim cng As Boolean = False
-                        If bitbox.Checked Then cng = True
-                        bits.Item(bitno) = cng
+                        bits.Item(bitno) = bitbox.Checked
 
 
                         bitno += 1

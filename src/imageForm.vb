@@ -169,7 +169,7 @@ Public Class imageForm
                 If objOPD.ShowDialog() = DialogResult.OK Then
                     If objOPD.FileName <> "" Then
                         If Not PictureBox1.Image Is Nothing Then PictureBox1.Image.Dispose()
-                        PictureBox1.Image = Image.FromFile(objOPD.FileName.ToString)
+                        PictureBox1.Image = Image.FromFile(objOPD.FileName)
                     Else
                         Exit Sub
                     End If
@@ -187,12 +187,12 @@ Public Class imageForm
             usql = "update " + tb_name + " set " + image_field + "=@photo" + " where " + image_key_field + "=@key"
             isql = "insert " + tb_name + " (" + image_key_field + ") values (@key)"
             cnKS.ConnectionString = cnstr
-            fsRead = New System.IO.FileStream(objOPD.FileName.ToString, FileMode.Open, FileAccess.Read)
+            fsRead = New System.IO.FileStream(objOPD.FileName, FileMode.Open, FileAccess.Read)
             ' ReDim takes an upper bound, so a 1000-byte file gives 1001 elements. The @photo
             ' size below is the file length, so only 1000 bytes are sent.
             ReDim ImageByte(CType(fsRead.Length, Int32))
             Dim rows As Integer
-            fsRead.Read(ImageByte, 0, CType(Int(fsRead.Length), Int32))
+            fsRead.Read(ImageByte, 0, CType(fsRead.Length, Int32))
             Dim cmd As SqlCommand
             Dim pm As SqlParameter
             Try
@@ -211,7 +211,7 @@ Public Class imageForm
                     cmd.ExecuteNonQuery()
                 End If
                 cmd = New SqlCommand(usql, cnKS)
-                pm = New SqlParameter("@photo", SqlDbType.VarBinary, Int(fsRead.Length), ParameterDirection.Input, False, _
+                pm = New SqlParameter("@photo", SqlDbType.VarBinary, fsRead.Length, ParameterDirection.Input, False, _
                         0, 0, "", DataRowVersion.Current, ImageByte)
                 cmd.Parameters.Add(pm)
                 cmd.Parameters.AddWithValue("@key", If(image_key_value, ""))
