@@ -143,10 +143,10 @@ Public Class PluginX
         ''' Stores copies of the structures. Their arrays are still the caller's arrays, because
         ''' arrays are reference types.
         ''' </summary>
-        Sub setdata(ByRef oi As Metas, ByRef oi2 As iteminfo, ByRef oi3 As MapInfo)
-            map = oi3
-            my = oi
-            item = oi2
+        Sub setdata(ByRef tags As Metas, ByRef items As iteminfo, ByRef info As MapInfo)
+            map = info
+            my = tags
+            item = items
         End Sub
         ''' <summary>
         ''' Parses the plugin text file, then draws or refreshes one control per field on tabbed

@@ -194,7 +194,7 @@ Public Class imageForm
             Dim rows As Integer
             fsRead.Read(ImageByte, 0, CType(fsRead.Length, Int32))
             Dim cmd As SqlCommand
-            Dim pm As SqlParameter
+            Dim photo As SqlParameter
             Try
                 cnKS.Open()
                 cmd = New SqlCommand(csql, cnKS)
@@ -211,9 +211,9 @@ Public Class imageForm
                     cmd.ExecuteNonQuery()
                 End If
                 cmd = New SqlCommand(usql, cnKS)
-                pm = New SqlParameter("@photo", SqlDbType.VarBinary, fsRead.Length, ParameterDirection.Input, False, _
+                photo = New SqlParameter("@photo", SqlDbType.VarBinary, fsRead.Length, ParameterDirection.Input, False, _
                         0, 0, "", DataRowVersion.Current, ImageByte)
-                cmd.Parameters.Add(pm)
+                cmd.Parameters.Add(photo)
                 cmd.Parameters.AddWithValue("@key", If(image_key_value, ""))
                 cmd.ExecuteNonQuery()
             Catch ex As Exception
